@@ -31,8 +31,8 @@ namespace PluginHost
             Player.m_localPlayer = Player;
         }
 
-        public GameObject PluginObject { get; private set; }
-        public BaseUnityPlugin Plugin { get; private set; }
+        private GameObject PluginObject { get; set; }
+        private BaseUnityPlugin Plugin { get; set; }
         public Player Player { get; }
 
         /// <summary>Creates the plug-in's [BepInPlugin] class on an object of its own, as the loader does; its Awake runs at once.</summary>
@@ -44,7 +44,7 @@ namespace PluginHost
             Plugin = (BaseUnityPlugin)PluginObject.AddComponent(type);
         }
 
-        public void Unload()
+        private void Unload()
         {
             Object.Destroy(PluginObject);
             PluginObject = null;
@@ -108,7 +108,7 @@ namespace PluginHost
             return bone;
         }
 
-        public void Frames(int n)
+        private void Frames(int n)
         {
             for (int i = 0; i < n; i++)
             {
@@ -205,7 +205,7 @@ namespace PluginHost
         /// <summary>How far the player's model leans, in degrees.</summary>
         public static float Tilt(Player p) => Quaternion.Angle(Quaternion.identity, p.transform.Find("Visual").localRotation);
 
-        public static string Describe(Player p)
+        private static string Describe(Player p)
         {
             Vector3 v = p.GetComponent<Rigidbody>().linearVelocity;
             float light = p.GetComponentsInChildren<Light>().Where(l => l.enabled).Select(l => l.intensity).DefaultIfEmpty(0f).Max();
@@ -236,7 +236,7 @@ namespace PluginHost
             {
                 Console.WriteLine(Describe(host.Player));
                 string line;
-                while ((line = Console.ReadLine()) != null && line.Trim() != "quit") host.Execute(line);
+                while ((line = Console.ReadLine()) != null) host.Execute(line);
             }
             return 0;
         }

@@ -5,8 +5,8 @@ namespace UnityEngine
 {
     public struct Vector2
     {
-        public float x;
-        public float y;
+        private readonly float x;
+        private readonly float y;
 
         public Vector2(float x, float y)
         {
