@@ -14,6 +14,8 @@ Namespace GTA
         End Sub
 
         Friend Shared ReadOnly Scripts As New List(Of Script)
+        ' the script whose handler runs now
+        Friend Shared Current As Script
         Friend Const FrameMs As Integer = 16
         ' the mods-menu script, which the host stands in for
         Friend Const ModsMenuGuid As String = "54934b85-ffff-ffff-ffff-1051db2f6b29"
@@ -57,14 +59,16 @@ Namespace GTA
 
         ''' <summary>Runs a script's handler; an error is printed and the game goes on.</summary>
         Friend Shared Sub Run(s As Script, what As String, action As Action)
-            Dim was = s.Busy
+            Dim was = s.Busy, before = Current
             s.Busy = True
+            Current = s
             Try
                 action()
             Catch ex As Exception
                 Console.WriteLine("error in {0} {1}: {2}: {3}", s.GetType().Name, what, ex.GetType().Name, ex.Message)
             Finally
                 s.Busy = was
+                Current = before
             End Try
         End Sub
 
@@ -192,6 +196,7 @@ Namespace GTA
                 Select Case parts(0).ToLowerInvariant()
                     Case "key"
                         Dim k = ParseKey(parts(1))
+                        Game.LastKeyInput = DateTime.Now
                         Host.KeyDown(k)
                         Host.PressedKeys.Add(k)
                     Case "hold", "release"
@@ -199,6 +204,7 @@ Namespace GTA
                         If [Enum].TryParse(parts(1), True, gk) AndAlso Not IsNumeric(parts(1)) Then
                             If parts(0).ToLowerInvariant() = "hold" Then Game.GameKeysHeld.Add(gk) Else Game.GameKeysHeld.Remove(gk)
                         ElseIf parts(0).ToLowerInvariant() = "hold" Then
+                            Game.LastKeyInput = DateTime.Now
                             Host.KeyDown(ParseKey(parts(1)))
                         Else
                             Host.KeyUp(ParseKey(parts(1)))
@@ -207,9 +213,11 @@ Namespace GTA
                         Dim b = Integer.Parse(parts(1), Inv)
                         Game.PadHeld.Add(b) : Game.PadJustPressed.Add(b)
                         Host.PressedButtons.Add(b)
+                        Game.LastPadInput = DateTime.Now
                     Case "padhold"
                         Dim b = Integer.Parse(parts(1), Inv)
                         If Game.PadHeld.Add(b) Then Game.PadJustPressed.Add(b)
+                        Game.LastPadInput = DateTime.Now
                     Case "padrelease"
                         Game.PadHeld.Remove(Integer.Parse(parts(1), Inv))
                     Case "console"
@@ -260,7 +268,7 @@ Namespace GTA
             Dim p = Game.PlayerPed, pl = World.ThePlayer
             Console.WriteLine("--- state at {0:0.0} s", DateTime.Now.Subtract(Started).TotalSeconds)
             Console.WriteLine(String.Format(Inv, "player {0} velocity {1} health {2} armor {3} wanted {4}{5}{6}",
-                                            p.WorldPos(), p.Vel, p.HealthValue, p.ArmorValue, Math.Floor(pl.WantedLevel),
+                                            p.WorldPos(), p.Vel, p.HealthValue, p.ArmorValue, pl.Wanted,
                                             If(p.Ragdolled, " ragdoll", ""), If(p.Dead, " dead", "")))
             Console.WriteLine(String.Format(Inv, "camera {0} looking {1}{2}", Game.CurrentCamera.WorldPos(), Game.CurrentCamera.Direction,
                                             If(Game.CurrentCamera.IsGameCamera, "", " (script camera)")))
@@ -275,6 +283,10 @@ Namespace GTA
             Next
             For Each b In World.Entities().Where(Function(e) e.Blip IsNot Nothing AndAlso Not e.Blip.Deleted)
                 Console.WriteLine("blip {0} {1} on {2}", b.Blip.Name, b.Blip.Color, Game.Describe(b))
+            Next
+            If Game.FadedOut Then Console.WriteLine("screen faded out")
+            For Each snd In Game.Sounds
+                Console.WriteLine("sound playing: {0} (id {1})", snd.Value, snd.Key)
             Next
             SyncLock Game.Prints
                 For Each t In Game.Prints.Where(Function(x) x.Value > DateTime.Now)

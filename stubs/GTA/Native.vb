@@ -118,6 +118,11 @@ Namespace GTA.Native
                           End Function
         End Sub
 
+        Private Shared Sub PlaySound(id As Integer, name As String, where As String)
+            Game.Record("sound", name & " " & where)
+            If id >= 0 Then Game.Sounds(id) = name
+        End Sub
+
         ''' <summary>A native that sets a flag on a ped.</summary>
         Private Shared Sub PedFlag(name As String)
             Add(name, Sub(a)
@@ -213,6 +218,80 @@ Namespace GTA.Native
                                                      o.Collided = False
                                                  End Sub)
 
+            ' a bullet from one point to another: (x1, y1, z1, x2, y2, z2, damage)
+            Add("FIRE_SINGLE_BULLET", Sub(a) World.Bullet(V(a, 0), V(a, 3), CInt(a(6))))
+
+            ' sounds: ids, and what plays from where
+            Add("GET_SOUND_ID", Function(a)
+                                    Game.LastSoundId += 1
+                                    Return Game.LastSoundId
+                                End Function)
+            Add("PLAY_SOUND_FROM_PED", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "from " & Game.Describe(a(2))))
+            Add("PLAY_SOUND_FROM_OBJECT", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "from " & Game.Describe(a(2))))
+            Add("PLAY_SOUND_FROM_POSITION", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "at " & V(a, 2).ToString()))
+            Add("STOP_SOUND", Sub(a)
+                                  Dim name As String = Nothing
+                                  If Game.Sounds.TryGetValue(CInt(a(0)), name) Then Game.Sounds.Remove(CInt(a(0))) : Game.Record("sound", "stopped " & name)
+                              End Sub)
+
+            ' the screen
+            Add("DO_SCREEN_FADE_OUT", Sub(a)
+                                          Game.FadedOut = True
+                                          Game.Record("effect", "screen fades out in " & CInt(a(0)) & " ms")
+                                      End Sub)
+            Add("DO_SCREEN_FADE_IN", Sub(a)
+                                         Game.FadedOut = False
+                                         Game.Record("effect", "screen fades in in " & CInt(a(0)) & " ms")
+                                     End Sub)
+            Add("DRAW_CHECKPOINT_WITH_ALPHA", Sub(a) Game.Draw(String.Format(Globalization.CultureInfo.InvariantCulture,
+                                                  "checkpoint at {0} radius {1:0.0}", V(a, 0), F(a(3)))))
+            Add("DRAW_RECT", Sub(a) Game.Draw(String.Format(Globalization.CultureInfo.InvariantCulture,
+                                 "rect at ({0:0.00}, {1:0.00}) size {2:0.00}x{3:0.00} colour {4},{5},{6},{7}", F(a(0)), F(a(1)), F(a(2)), F(a(3)), a(4), a(5), a(6), a(7))))
+            Add("SET_TEXT_COLOUR", Sub(a) Game.TextColour = Drawing.Color.FromArgb(CInt(a(3)), CInt(a(0)), CInt(a(1)), CInt(a(2))))
+            Add("DISPLAY_TEXT_WITH_LITERAL_STRING", Sub(a) Game.Draw(String.Format(Globalization.CultureInfo.InvariantCulture,
+                                                        "text ""{0}"" at ({1:0.00}, {2:0.00}) colour {3},{4},{5},{6}", a(3), F(a(0)), F(a(1)),
+                                                        Game.TextColour.R, Game.TextColour.G, Game.TextColour.B, Game.TextColour.A)))
+
+            ' ped animations by set and name
+            Add("REQUEST_ANIMS", Sub(a) Game.AnimsRequested.Add(CStr(a(0))))
+            Add("HAVE_ANIMS_LOADED", Function(a) Game.AnimsRequested.Contains(CStr(a(0))))
+            Add("IS_CHAR_PLAYING_ANIM", Function(a) PedOf(a(0)).FindAnim(CStr(a(1)), CStr(a(2))) IsNot Nothing)
+            Table("GET_CHAR_ANIM_CURRENT_TIME") = Function(a, p)
+                                                      Dim an = PedOf(a(0)).FindAnim(CStr(a(1)), CStr(a(2)), True)
+                                                      p(3).Value = If(an Is Nothing, 0.0F, CSng(an.Phase))
+                                                      Return Nothing
+                                                  End Function
+            Add("SET_CHAR_ANIM_SPEED", Sub(a)
+                                           Dim an = PedOf(a(0)).FindAnim(CStr(a(1)), CStr(a(2)), True)
+                                           If an IsNot Nothing Then an.SetSpeed(CDbl(a(3)))
+                                       End Sub)
+            Add("SET_CHAR_ANIM_CURRENT_TIME", Sub(a)
+                                                  Dim an = PedOf(a(0)).FindAnim(CStr(a(1)), CStr(a(2)), True)
+                                                  If an IsNot Nothing Then an.Phase = Math.Max(0, Math.Min(1, CDbl(a(3))))
+                                              End Sub)
+
+            ' (ped, x, y, z, distance, time in ms)
+            Add("TASK_SMART_FLEE_POINT", Sub(a)
+                                             Dim p = PedOf(a(0))
+                                             p.FleeFrom = V(a, 1) : p.FleeDistance = F(a(4)) : p.FleeUntil = DateTime.Now.AddMilliseconds(CInt(a(5)))
+                                         End Sub)
+            ' the flat world has no water
+            Table("GET_WATER_HEIGHT") = Function(a, p) False
+            ' mouse movement since the last call
+            Table("GET_MOUSE_INPUT") = Function(a, p)
+                                           p(0).Value = Game.MouseX : p(1).Value = Game.MouseY
+                                           Game.MouseX = 0 : Game.MouseY = 0
+                                           Return Nothing
+                                       End Function
+            ' the pad: (pad, button); the controller is in use when the pad was used after the keyboard
+            Add("IS_BUTTON_PRESSED", Function(a) CInt(a(0)) = 0 AndAlso Game.PadHeld.Contains(CInt(a(1))))
+            Add("IS_BUTTON_JUST_PRESSED", Function(a) CInt(a(0)) = 0 AndAlso Game.PadJustPressed.Contains(CInt(a(1))))
+            Add("IS_USING_CONTROLLER", Function(a) Game.LastPadInput > Game.LastKeyInput)
+
+            Add("SET_OBJECT_HEALTH", Sub(a) DirectCast(a(0), Entity).HealthValue = CInt(a(1)))
+            Add("SET_OBJECT_PHYSICS_PARAMS", Sub(a) DirectCast(a(0), Entity).Mass = F(a(1)))
+            Played("TRIGGER_PTFX_ON_OBJ", "effect")
+            Played("TRIGGER_PTFX", "effect")
             Played("on_fire_scream", "sound")
             Played("TRIGGER_PTFX_ON_OBJ_BONE", "effect")
         End Sub
