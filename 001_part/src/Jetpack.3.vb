@@ -467,6 +467,8 @@ Partial Public Class Jetpack
         If Not bModOK OrElse Not bModLoaded Then Return
         If e.Command = "?" Then
             Game.Console.Print(scriptCommandLine & " - Show " & scriptDisplayName & " menu")
+        ElseIf e.Command = scriptCommandLine Then
+            showMenu()
         End If
     End Sub
 

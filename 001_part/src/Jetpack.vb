@@ -119,6 +119,38 @@ Partial Public Class Jetpack
 
 #Region "Script events-------------------------------------------------------"
 
+    ''' <summary>
+    ''' Called by the script hook when it loads the script: sets what the mod reads and wires its
+    ''' handlers. The rest is set up by loadMod on the first tick.
+    ''' </summary>
+    Public Sub New()
+        scriptDisplayName = "Jetpack mod"
+        scriptCommandLine = "jetpack"
+        sGUI = "ade24da7-0191-46b4-baae-4b6eaa5ec2d3"
+        haveJpCode = "kf-6b2e91"
+        ' Every frame, because the checkpoint, HUD and crosshair are drawn from the tick.
+        Interval = 0
+
+        missionVehList = New List(Of Vehicle)
+        copsInJetPacksList = New List(Of Ped)
+        targetsList = New List(Of Ped)
+        copVehHashList = New List(Of Model) From {"police", "police2", "noose"}
+        missionBeepID = -1
+        timeCreateCopsAgain = 30
+
+        missionTriggerPos = New Vector3(-180, 420, 15)
+        missionJPPos = missionTriggerPos
+        missionStartPos = New Vector3(-120, 480, 14)
+        missionMaxTime = 120
+        missionVehToDestroy = 5
+
+        AddHandler Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler ConsoleCommand, AddressOf console_CMD
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+    End Sub
+
 
 #Region "loadMod"
     Private Sub loadMod()
@@ -361,6 +393,59 @@ Partial Public Class Jetpack
             End If
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Runs every 500 ms. Before the frenzy: shows the spinning pickup and the checkpoint, and
+    ''' starts the frenzy when the player reaches the trigger. During it: counts the destroyed
+    ''' cop vehicles. A result texture is hidden after 5 s.
+    ''' </summary>
+    Private Sub missionSubTick()
+        If bShowMissionTextures AndAlso Now.Subtract(timerShowMissionTextures).TotalSeconds > 5 Then
+            bShowMissionTextures = False
+        End If
+        If missionDisabled Then Exit Sub
+
+        If missionInProgress Then
+            For i As Integer = missionTargetsList.Count - 1 To 0 Step -1
+                Dim target As TMissionTarget = missionTargetsList(i)
+                If Exists(target.v) AndAlso Not target.v.isAlive Then
+                    missionVehDestroyed += 1
+                    missionVehList.Remove(target.v)
+                    target.remove()
+                End If
+            Next
+            Exit Sub
+        End If
+
+        If Not Exists(missionJetpackObj) Then
+            missionJetpackObj = World.CreateObject("jp_base", missionJPPos)
+            If Exists(missionJetpackObj) Then missionJetpackObj.FreezePosition = True
+        End If
+        missionDrawCheckpoint = True
+        If Player.Character.Health <= 0 OrElse Player.Character.Position.DistanceTo(missionTriggerPos) > 2 Then Exit Sub
+
+        ' The player reached the trigger: the frenzy starts.
+        missionDrawCheckpoint = False
+        clearMissionJPObj()
+        If Not Exists(playerJetPack) Then createjetpack(True)
+        For i As Integer = 1 To missionVehToDestroy
+            Dim v As Vehicle = World.CreateVehicle(copVehHashList(TRandom.Next(0, copVehHashList.Count)), World.GetNextPositionOnStreet(missionStartPos.Around(10 + 5 * i)))
+            If Exists(v) Then
+                missionVehList.Add(v)
+                Dim target As New TMissionTarget(v)
+            End If
+        Next
+        missionVehDestroyed = 0
+        missionStartTime = Now
+        missionInProgress = True
+        If texturesOk Then
+            actualMissionTexture = texFrenzyStart
+            timerShowMissionTextures = Now
+            bShowMissionTextures = True
+        Else
+            msg("Kill frenzy! Destroy " + CStr(missionVehToDestroy) + " cop vehicles in " + CStr(missionMaxTime) + "s", 5000)
+        End If
     End Sub
 
     Private Sub missionFinish(bConclude As Boolean, Optional timeLeft As Int16 = 0)
