@@ -116,7 +116,10 @@ Namespace GTA
         Friend RecordsCollisions As Boolean, Collided As Boolean
         Friend Anim As AnimState
         Friend Blip As Blip
-        Friend Mass As Single
+        ' what a push of 1 is divided by: vehicles 50, peds and objects 1 unless the script sets an object's
+        Friend Mass As Single = 1
+        ' pushes given since the last step, which the step adds to the velocity
+        Friend Pushes As Vector3
 
         ''' <summary>Height of the entity's centre above the ground when it rests on it.</summary>
         Friend MustOverride ReadOnly Property RestHeight As Single
@@ -185,7 +188,7 @@ Namespace GTA
 
         Friend Sub Push(force As Vector3)
             Dim r = Root()
-            If Not r.Frozen Then r.Vel += force
+            If Not r.Frozen Then r.Pushes += force * (1 / Math.Max(0.001F, r.Mass))
         End Sub
 
         Friend Sub PushRelative(force As Vector3)
@@ -665,7 +668,7 @@ Namespace GTA
         Friend Wrecked As Boolean
 
         Friend Sub New(model As Model, position As Vector3)
-            ModelOf = model : Pos = position
+            ModelOf = model : Pos = position : Mass = 50
         End Sub
 
         Friend Overrides ReadOnly Property RestHeight As Single

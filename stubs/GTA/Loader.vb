@@ -16,7 +16,7 @@ Namespace GTA
         Friend Shared ReadOnly Scripts As New List(Of Script)
         ' the script whose handler runs now
         Friend Shared Current As Script
-        Friend Const FrameMs As Integer = 16
+        Friend Const FrameMs As Integer = 33
         ' the mods-menu script, which the host stands in for
         Friend Const ModsMenuGuid As String = "54934b85-ffff-ffff-ffff-1051db2f6b29"
         Friend Shared ReadOnly ModsMenuEntries As New List(Of String)
@@ -296,12 +296,9 @@ Namespace GTA
             For Each d In Game.LastFrame
                 Console.WriteLine("drawn: " & d)
             Next
-            SyncLock Game.Played
-                For Each r In Game.Played
-                    Console.WriteLine(r)
-                Next
-                Game.Played.Clear()
-            End SyncLock
+            For Each r In Game.TakePlayed()
+                Console.WriteLine(r)
+            Next
         End Sub
     End Class
 

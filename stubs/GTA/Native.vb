@@ -113,13 +113,14 @@ Namespace GTA.Native
         ''' <summary>A native that only plays or shows something: the call is recorded.</summary>
         Private Shared Sub Played(name As String, kind As String)
             Table(name) = Function(a, p)
-                              Game.Record(kind, name & "(" & String.Join(", ", a.Select(Function(x) If(TypeOf x Is HandleObject, Game.Describe(x), Convert.ToString(x, Globalization.CultureInfo.InvariantCulture)))) & ")")
+                              Dim args = a.Select(Function(x) If(TypeOf x Is HandleObject, Game.Describe(x), Convert.ToString(x, Globalization.CultureInfo.InvariantCulture))).ToList()
+                              Game.Record(kind, name & "(" & String.Join(", ", args) & ")", name & "(" & args.FirstOrDefault())
                               Return Nothing
                           End Function
         End Sub
 
         Private Shared Sub PlaySound(id As Integer, name As String, where As String)
-            Game.Record("sound", name & " " & where)
+            Game.Record("sound", name & " " & where, name & " " & where)
             If id >= 0 Then Game.Sounds(id) = name
         End Sub
 

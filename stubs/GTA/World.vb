@@ -102,7 +102,7 @@ Namespace GTA
             Dim hitT As Single
             Dim hit = FirstHit(from, dir, 150, shooter.Root(), hitT)
             Dim at = from + dir * hitT
-            Game.Record("sound", "shot from " & Game.Describe(shooter) & " hits " & Game.Describe(hit) & " at " & at.ToString())
+            Game.Record("sound", "shot from " & Game.Describe(shooter) & " hits " & Game.Describe(hit) & " at " & at.ToString(), "shot from " & Game.Describe(shooter))
             If rocket Then
                 Explode(at, shooter, 100)
             ElseIf hit IsNot Nothing Then
@@ -120,7 +120,7 @@ Namespace GTA
                 hit = Entities().Where(Function(e) (TypeOf e Is Ped OrElse TypeOf e Is Vehicle) AndAlso e.WorldPos().DistanceTo(target) <= 2).
                     OrderBy(Function(e) e.WorldPos().DistanceTo(target)).FirstOrDefault()
             End If
-            Game.Record("sound", "bullet hits " & Game.Describe(hit) & " at " & target.ToString())
+            Game.Record("sound", "bullet hits " & Game.Describe(hit) & " at " & target.ToString(), "bullet")
             If hit IsNot Nothing Then hit.TakeDamage(damage, Nothing, target, DamageKind.Bullet)
         End Sub
 
@@ -173,7 +173,9 @@ Namespace GTA
             Dim all = Entities()
             Dim roots = all.Where(Function(e) e.Parent Is Nothing).ToList()
             For Each e In roots
-                If e.Frozen Then e.Vel = Vector3.Zero : Continue For
+                If e.Frozen Then e.Vel = Vector3.Zero : e.Pushes = Vector3.Zero : Continue For
+                e.Vel += e.Pushes
+                e.Pushes = Vector3.Zero
                 ' a fleeing ped on its feet runs away from the point
                 Dim fleeing = TryCast(e, Ped)
                 If fleeing IsNot Nothing AndAlso DateTime.Now < fleeing.FleeUntil AndAlso Not fleeing.Ragdolled AndAlso
@@ -187,15 +189,19 @@ Namespace GTA
                     End If
                 End If
                 Dim rest = e.RestHeight
-                e.Vel = e.Vel * CSng(1 - 0.1 * dt) + New Vector3(0, 0, CSng(-Gravity * dt))
+                ' air drag; a ped in control of its body (alive, not ragdolled) also brakes its sideways motion
+                Dim ped = TryCast(e, Ped)
+                Dim keep = CSng(Math.Max(0, 1 - 0.1 * dt))
+                Dim keepFlat = If(ped IsNot Nothing AndAlso Not ped.Ragdolled, CSng(Math.Max(0, 1 - 10 * dt)), keep)
+                e.Vel = New Vector3(e.Vel.X * keepFlat, e.Vel.Y * keepFlat, CSng(e.Vel.Z * keep - Gravity * dt))
                 e.Pos += e.Vel * CSng(dt)
                 If e.Pos.Z <= rest Then
                     Dim impact = -e.Vel.Z
                     e.Pos.Z = rest
-                    Dim keep = CSng(Math.Max(0, 1 - 10 * dt))
-                    e.Vel = New Vector3(e.Vel.X * keep, e.Vel.Y * keep, 0)
+                    Dim grip = CSng(Math.Max(0, 1 - 10 * dt))
+                    e.Vel = New Vector3(e.Vel.X * grip, e.Vel.Y * grip, 0)
                     If impact > 3 Then MarkCollision(e, all)
-                    Dim p = TryCast(e, Ped)
+                    Dim p = ped
                     If p IsNot Nothing AndAlso impact > 12 Then
                         p.TakeDamage(CInt((impact - 12) * 15), Nothing, p.WorldPos(), DamageKind.Fall)
                         p.StartRagdoll(1500)
@@ -256,8 +262,11 @@ Namespace GTA
         ' what was drawn: the frame being made and the last whole one
         Friend Shared Drawing As New List(Of String)
         Friend Shared LastFrame As New List(Of String)
-        ' sounds and effects played, and console lines, since the host last printed them
+        ' sounds and effects played, and console lines, since the host last printed them: what repeats under one key
+        ' (a native and its first argument, say) is kept once, with its count and its last words
         Friend Shared ReadOnly Played As New List(Of String)
+        Friend Shared ReadOnly PlayedLast As New Dictionary(Of String, String)
+        Friend Shared ReadOnly PlayedCount As New Dictionary(Of String, Integer)
         ' text printed on the HUD with the time it goes
         Friend Shared ReadOnly Prints As New List(Of KeyValuePair(Of String, DateTime))
 
@@ -280,11 +289,24 @@ Namespace GTA
             End SyncLock
         End Sub
 
-        Friend Shared Sub Record(kind As String, what As String)
+        Friend Shared Sub Record(kind As String, what As String, Optional key As String = Nothing)
+            key = kind & ": " & If(key, what)
             SyncLock Played
-                Played.Add(kind & ": " & what)
+                Dim n As Integer
+                If Not PlayedCount.TryGetValue(key, n) Then Played.Add(key)
+                PlayedCount(key) = n + 1
+                PlayedLast(key) = kind & ": " & what
             End SyncLock
         End Sub
+
+        ''' <summary>What was recorded since the last call, repeats counted.</summary>
+        Friend Shared Function TakePlayed() As List(Of String)
+            SyncLock Played
+                Dim lines = Played.Select(Function(k) PlayedLast(k) & If(PlayedCount(k) > 1, " (x" & PlayedCount(k) & ")", "")).ToList()
+                Played.Clear() : PlayedLast.Clear() : PlayedCount.Clear()
+                Return lines
+            End SyncLock
+        End Function
 
         Friend Shared Function Describe(e As Object) As String
             If e Is Nothing Then Return "nothing"
