@@ -166,6 +166,7 @@ namespace JetPack
                                       //Ripristinazione Barry senza veicolo
                 frmGame.veicolo = -1; //senza veicolo
                 frmGame.SpazioPremuto = false;
+                frmGame.puoPremereSpazio = true;
                 frmGame.tmrGravita.Enabled = false;
                 frmGame.tmrMov.Enabled = true;
                 // The vehicle image is cleared and the normal running, rising and falling frames

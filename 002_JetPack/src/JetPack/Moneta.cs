@@ -105,7 +105,7 @@ namespace JetPack
                     frmGame.pcbMain.Controls.Add(m2);
                 }
 
-                if (MonetaGiaColpita == false && ((Left <= Barry.Left + Barry.Width && Left >= 0) && (Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height) )) { //Collisione
+                if (Enabled && MonetaGiaColpita == false && ((Left <= Barry.Left + Barry.Width && Left >= 0) && (Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height) )) { //Collisione
 
                     // A shield is not given while Barry is in a vehicle, but it still counts as a
                     // coin pickup.

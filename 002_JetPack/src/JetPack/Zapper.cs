@@ -126,6 +126,7 @@ namespace JetPack
                 //Ripristinazione Barry senza veicolo
                 frmGame.veicolo = -1; //senza veicolo
                 frmGame.SpazioPremuto = false;
+                frmGame.puoPremereSpazio = true;
                 frmGame.tmrGravita.Enabled = false;
                 frmGame.tmrMov.Enabled = true;
                 // Standard size 40 × 35 and the normal frames are restored after the vehicle is
