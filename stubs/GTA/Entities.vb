@@ -331,6 +331,11 @@ Namespace GTA
             ArmorValue -= toArmor
             HealthValue -= amount - toArmor
             If HealthValue <= 0 Then Kill()
+            ' the police answer the player's crimes: hurting a ped gives one star, killing a cop one more
+            If source Is World.PlayerPed AndAlso Me IsNot World.PlayerPed Then
+                Dim pl = World.ThePlayer
+                pl.WantedLevel = Math.Max(pl.Wanted, 1) + If(Dead AndAlso TypeOf_ = PedType.Cop, 1, 0)
+            End If
         End Sub
 
         Friend Sub Kill()

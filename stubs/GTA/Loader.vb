@@ -77,6 +77,7 @@ Namespace GTA
             Dim now = DateTime.Now
             World.Step(now.Subtract(LastStep).TotalSeconds)
             LastStep = now
+            MoveMouse()
             Deliver()
             Dim ticked = False
             For Each s In Scripts.ToList()
@@ -91,6 +92,23 @@ Namespace GTA
                 Run(s, "PerFrameDrawing", Sub() s.RaisePerFrameDrawing(e))
             Next
             Game.EndFrame()
+        End Sub
+
+        ''' <summary>The player aiming at a point: the game's camera turns to it; a script's camera is turned by moving
+        ''' the mouse toward it a little each frame (right turns right, up looks up), as a hand would.</summary>
+        Private Shared Sub MoveMouse()
+            Game.MouseX = 0 : Game.MouseY = 0
+            If Game.AimAt Is Nothing Then Return
+            Dim target = Game.AimAt.Value
+            World.GameCamera.Direction = target - World.PlayerPed.WorldPos()
+            Dim cam = Game.CurrentCamera
+            If cam.IsGameCamera Then Return
+            Dim want = Helper.DirectionToRotation(target - cam.WorldPos(), 0)
+            Dim turn = (want.Z - cam.Rot.Z) Mod 360
+            If turn > 180 Then turn -= 360
+            If turn < -180 Then turn += 360
+            Game.MouseX = CInt(Math.Round(-turn * 3))
+            Game.MouseY = CInt(Math.Round(-(want.X - cam.Rot.X) * 3))
         End Sub
 
         Private Shared Sub ReleasePressed()
@@ -234,13 +252,7 @@ Namespace GTA
                         p.DetachNow()
                         p.Pos = Point(parts, 1) : p.Vel = Vector3.Zero
                     Case "aim"
-                        Dim cam = Game.CurrentCamera
-                        If cam.IsGameCamera Then
-                            ' the game's camera turns to the point: it sits behind the player, so aim from the player
-                            cam.Direction = Point(parts, 1) - Game.PlayerPed.WorldPos()
-                        Else
-                            cam.Direction = Point(parts, 1) - cam.WorldPos()
-                        End If
+                        Game.AimAt = Point(parts, 1)
                     Case "wait"
                         Host.RunFor(Integer.Parse(parts(1), Inv))
                     Case "state"
@@ -280,6 +292,9 @@ Namespace GTA
                 Console.WriteLine(String.Format(Inv, "{0} at {1} velocity {2} health {3}{4} carries {5}{6}", Game.Describe(ped), ped.WorldPos(),
                                                 ped.Velocity_, ped.HealthValue, If(ped.Dead, " dead", ""), String.Join(", ", carried),
                                                 If(airborne, " flying", " on the ground")))
+            Next
+            For Each v In World.Vehicles.Where(Function(x) Not x.Deleted)
+                Console.WriteLine(String.Format(Inv, "{0} at {1} health {2}{3}", Game.Describe(v), v.WorldPos(), v.HealthValue, If(v.Wrecked, " destroyed", "")))
             Next
             For Each b In World.Entities().Where(Function(e) e.Blip IsNot Nothing AndAlso Not e.Blip.Deleted)
                 Console.WriteLine("blip {0} {1} on {2}", b.Blip.Name, b.Blip.Color, Game.Describe(b))

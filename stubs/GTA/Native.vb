@@ -119,8 +119,8 @@ Namespace GTA.Native
                           End Function
         End Sub
 
-        Private Shared Sub PlaySound(id As Integer, name As String, where As String)
-            Game.Record("sound", name & " " & where, name & " " & where)
+        Private Shared Sub PlaySound(id As Integer, name As String, where As String, Optional key As String = Nothing)
+            Game.Record("sound", name & " " & where, If(key, name & " " & where))
             If id >= 0 Then Game.Sounds(id) = name
         End Sub
 
@@ -229,7 +229,7 @@ Namespace GTA.Native
                                 End Function)
             Add("PLAY_SOUND_FROM_PED", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "from " & Game.Describe(a(2))))
             Add("PLAY_SOUND_FROM_OBJECT", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "from " & Game.Describe(a(2))))
-            Add("PLAY_SOUND_FROM_POSITION", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "at " & V(a, 2).ToString()))
+            Add("PLAY_SOUND_FROM_POSITION", Sub(a) PlaySound(CInt(a(0)), CStr(a(1)), "at " & V(a, 2).ToString(), CStr(a(1)) & " at a point"))
             Add("STOP_SOUND", Sub(a)
                                   Dim name As String = Nothing
                                   If Game.Sounds.TryGetValue(CInt(a(0)), name) Then Game.Sounds.Remove(CInt(a(0))) : Game.Record("sound", "stopped " & name)
@@ -278,10 +278,9 @@ Namespace GTA.Native
                                          End Sub)
             ' the flat world has no water
             Table("GET_WATER_HEIGHT") = Function(a, p) False
-            ' mouse movement since the last call
+            ' the mouse's movement in this frame
             Table("GET_MOUSE_INPUT") = Function(a, p)
                                            p(0).Value = Game.MouseX : p(1).Value = Game.MouseY
-                                           Game.MouseX = 0 : Game.MouseY = 0
                                            Return Nothing
                                        End Function
             ' the pad: (pad, button); the controller is in use when the pad was used after the keyboard

@@ -110,27 +110,31 @@ Namespace GTA
             End If
         End Sub
 
-        ''' <summary>A bullet from one point to another hits the first thing on its way, or else the ped or vehicle
-        ''' nearest its end within 2.</summary>
+        ''' <summary>A bullet from one point to another hits the first ped or vehicle within 2 of its way. The object
+        ''' nearest its start (within 2.5) is the gun; what carries the gun is the shooter and is not hit.</summary>
         Friend Shared Sub Bullet(from As Vector3, target As Vector3, damage As Integer)
+            Dim gun = Objects.Where(Function(e) Not e.Deleted AndAlso e.WorldPos().DistanceTo(from) <= 2.5).OrderBy(Function(e) e.WorldPos().DistanceTo(from)).FirstOrDefault()
+            Dim carrier = If(gun Is Nothing, Nothing, gun.Root())
+            Dim shooter = TryCast(carrier, Ped)
             Dim dir = Vector3.Normalize(target - from)
             Dim hitT As Single
-            Dim hit = FirstHit(from, dir, from.DistanceTo(target) + 0.5F, Nothing, hitT)
-            If hit Is Nothing Then
-                hit = Entities().Where(Function(e) (TypeOf e Is Ped OrElse TypeOf e Is Vehicle) AndAlso e.WorldPos().DistanceTo(target) <= 2).
-                    OrderBy(Function(e) e.WorldPos().DistanceTo(target)).FirstOrDefault()
-            End If
-            Game.Record("sound", "bullet hits " & Game.Describe(hit) & " at " & target.ToString(), "bullet")
-            If hit IsNot Nothing Then hit.TakeDamage(damage, Nothing, target, DamageKind.Bullet)
+            Dim hit = FirstHit(from, dir, from.DistanceTo(target), carrier, hitT, 2.0F)
+            Dim at = from + dir * hitT
+            Game.Record("sound", "bullet from " & Game.Describe(If(shooter, gun)) & " hits " & Game.Describe(hit) & " at " & at.ToString(),
+                        "bullet from " & Game.Describe(If(shooter, gun)))
+            If hit IsNot Nothing Then hit.TakeDamage(damage, shooter, at, DamageKind.Bullet)
         End Sub
 
-        ''' <summary>The first entity (not carried by exclude) within reach of a line, before the ground and the range.</summary>
-        Private Shared Function FirstHit(from As Vector3, dir As Vector3, range As Single, exclude As Entity, ByRef hitT As Single) As Entity
+        ''' <summary>The first entity (not carried by exclude) within reach of a line, before the ground and the range.
+        ''' With a wide reach, only peds and vehicles within that reach count.</summary>
+        Private Shared Function FirstHit(from As Vector3, dir As Vector3, range As Single, exclude As Entity, ByRef hitT As Single,
+                                         Optional wideReach As Single = 0) As Entity
             If dir.Z < 0 Then range = Math.Min(range, from.Z / -dir.Z)
             Dim hit As Entity = Nothing
             hitT = range
             For Each e In Entities()
                 If (exclude IsNot Nothing AndAlso e.Root() Is exclude) OrElse Not e.HasCollision Then Continue For
+                If wideReach > 0 AndAlso TypeOf e Is GTA.Object Then Continue For
                 Dim points As IEnumerable(Of Vector3)
                 Dim reach As Single
                 If TypeOf e Is Ped Then
@@ -142,6 +146,7 @@ Namespace GTA
                     points = {e.WorldPos()}
                     reach = If(TypeOf e Is Vehicle, 2.0F, 0.5F)
                 End If
+                If wideReach > 0 Then reach = wideReach
                 For Each pt In points
                     Dim rel = pt - from
                     Dim t = rel.X * dir.X + rel.Y * dir.Y + rel.Z * dir.Z
@@ -250,7 +255,9 @@ Namespace GTA
         Friend Shared ReadOnly PadHeld As New HashSet(Of Integer)
         Friend Shared ReadOnly PadJustPressed As New HashSet(Of Integer)
         Friend Shared LastPadInput As DateTime = DateTime.MinValue, LastKeyInput As DateTime = DateTime.MinValue
+        ' the mouse's movement in this frame, in pixels, and the point the player aims at (Nothing: none)
         Friend Shared MouseX As Integer, MouseY As Integer
+        Friend Shared AimAt As Vector3?
         Friend Shared ReadOnly AnimsRequested As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' sounds playing by id, the screen's fade and the text colour set for the next text
         Friend Shared ReadOnly Sounds As New Dictionary(Of Integer, String)
