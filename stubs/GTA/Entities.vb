@@ -128,6 +128,16 @@ Namespace GTA
             Return Vector3.Zero
         End Function
 
+        ''' <summary>The axes of a bone, in the entity's own axes.</summary>
+        Friend Overridable Function BoneAxes(bone As Integer) As Axes
+            Return Axes.FromRotation(Vector3.Zero)
+        End Function
+
+        Friend Function WorldAxes() As Axes
+            If Parent Is Nothing Then Return Axes.FromRotation(Rot)
+            Return Parent.WorldAxes().Compose(Parent.BoneAxes(AttachBone)).Compose(Axes.FromRotation(AttachRotation))
+        End Function
+
         Friend Function Root() As Entity
             Dim e As Entity = Me
             While e.Parent IsNot Nothing
@@ -138,7 +148,7 @@ Namespace GTA
 
         Friend Function WorldPos() As Vector3
             If Parent Is Nothing Then Return Pos
-            Return Parent.WorldPos() + Helper.Rotate(Parent.BoneOffset(AttachBone) + AttachOffset, Parent.WorldRot())
+            Return Parent.WorldPos() + Parent.WorldAxes().Apply(Parent.BoneOffset(AttachBone) + Parent.BoneAxes(AttachBone).Apply(AttachOffset))
         End Function
 
         Friend Sub SetWorldPos(value As Vector3)
@@ -153,14 +163,15 @@ Namespace GTA
 
         Friend Function WorldRot() As Vector3
             If Parent Is Nothing Then Return Rot
-            Return Parent.WorldRot() + AttachRotation
+            Return WorldAxes().ToRotation()
         End Function
 
         Friend Sub SetWorldRot(value As Vector3)
             If Parent Is Nothing Then
                 Rot = value
             Else
-                AttachRotation = value - Parent.WorldRot()
+                Dim frame = Parent.WorldAxes().Compose(Parent.BoneAxes(AttachBone))
+                AttachRotation = frame.Inverse().Compose(Axes.FromRotation(value)).ToRotation()
             End If
         End Sub
 
@@ -192,7 +203,7 @@ Namespace GTA
         End Sub
 
         Friend Sub PushRelative(force As Vector3)
-            Push(Helper.Rotate(force, WorldRot()))
+            Push(WorldAxes().Apply(force))
         End Sub
 
         Friend Sub AttachTo(target As Entity, bone As Integer, offset As Vector3, rotation As Vector3, physically As Boolean)
@@ -294,6 +305,16 @@ Namespace GTA
                 Case GTA.Bone.Spine3 : Return New Vector3(0, 0, 0.45F)
                 Case GTA.Bone.Head : Return New Vector3(0, 0, 0.7F)
                 Case Else : Return Vector3.Zero
+            End Select
+        End Function
+
+        ''' <summary>The spine and pelvis bones run up the body: their X axis points up, their Z axis to the left.</summary>
+        Friend Overrides Function BoneAxes(bone As Integer) As Axes
+            Select Case bone
+                Case GTA.Bone.Pelvis, GTA.Bone.Spine1, GTA.Bone.Spine2, GTA.Bone.Spine3
+                    Return Axes.FromRotation(New Vector3(0, -90, 0))
+                Case Else
+                    Return Axes.FromRotation(Vector3.Zero)
             End Select
         End Function
 
@@ -647,7 +668,7 @@ Namespace GTA
 
         ''' <summary>The world point of an offset in the object's frame (X right, Y front, Z up).</summary>
         Public Function GetOffsetPosition(offset As Vector3) As Vector3
-            Return WorldPos() + Helper.Rotate(offset, WorldRot())
+            Return WorldPos() + WorldAxes().Apply(offset)
         End Function
 
         Public Sub AttachToPed(ped As Ped, bone As Bone, offset As Vector3, rotation As Vector3)
@@ -780,7 +801,7 @@ Namespace GTA
                 Return p + New Vector3(0, 0, 0.5F) - Helper.RotationToDirection(Rot) * 3.0F
             End If
             If AttachedTo Is Nothing OrElse AttachedTo.Deleted Then Return Pos
-            If OffsetRelative Then Return AttachedTo.WorldPos() + Helper.Rotate(Offset, AttachedTo.WorldRot())
+            If OffsetRelative Then Return AttachedTo.WorldPos() + AttachedTo.WorldAxes().Apply(Offset)
             Return AttachedTo.WorldPos() + Offset
         End Function
 

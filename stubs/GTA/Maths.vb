@@ -169,3 +169,39 @@ Namespace GTA
     End Class
 
 End Namespace
+
+Namespace GTA
+
+    ''' <summary>An orientation as the right (X), front (Y) and up (Z) axes of a thing, in world axes.</summary>
+    Friend Structure Axes
+        Friend X As Vector3, Y As Vector3, Z As Vector3
+
+        Friend Shared Function FromRotation(rotation As Vector3) As Axes
+            Return New Axes With {.X = Helper.Rotate(New Vector3(1, 0, 0), rotation), .Y = Helper.Rotate(New Vector3(0, 1, 0), rotation),
+                                  .Z = Helper.Rotate(New Vector3(0, 0, 1), rotation)}
+        End Function
+
+        ''' <summary>A vector given in these axes, in world axes.</summary>
+        Friend Function Apply(v As Vector3) As Vector3
+            Return X * v.X + Y * v.Y + Z * v.Z
+        End Function
+
+        ''' <summary>Axes given in these axes, in world axes.</summary>
+        Friend Function Compose(inner As Axes) As Axes
+            Return New Axes With {.X = Apply(inner.X), .Y = Apply(inner.Y), .Z = Apply(inner.Z)}
+        End Function
+
+        Friend Function Inverse() As Axes
+            Return New Axes With {.X = New Vector3(X.X, Y.X, Z.X), .Y = New Vector3(X.Y, Y.Y, Z.Y), .Z = New Vector3(X.Z, Y.Z, Z.Z)}
+        End Function
+
+        ''' <summary>Pitch (X), roll (Y) and heading (Z) in degrees: the rotation that turns the world axes into these.</summary>
+        Friend Function ToRotation() As Vector3
+            Dim pitch = Helper.RadianToDegree(Math.Asin(Math.Max(-1.0, Math.Min(1.0, Y.Z))))
+            Dim roll = Helper.RadianToDegree(Math.Atan2(-X.Z, Z.Z))
+            Dim heading = If(Math.Abs(Y.Z) > 0.9999, Helper.DirectionToHeading(New Vector3(-X.Y, X.X, 0)), Helper.DirectionToHeading(Y))
+            Return New Vector3(pitch, roll, heading)
+        End Function
+    End Structure
+
+End Namespace
