@@ -281,7 +281,7 @@ Namespace GTA
         Friend Sub New(model As Model, position As Vector3, type As PedType)
             ModelOf = model : Pos = position : HealthValue = 200
             TypeOf_ = type
-            GenderOf = If(model.Name.StartsWith("f_", StringComparison.OrdinalIgnoreCase), Gender.Female, Gender.Male)
+            GenderOf = If(If(model.Name, "").StartsWith("f_", StringComparison.OrdinalIgnoreCase), Gender.Female, Gender.Male)
             Select Case type
                 Case PedType.Player : Group = RelationshipGroup.Player
                 Case PedType.Cop : Group = RelationshipGroup.Cop

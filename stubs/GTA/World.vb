@@ -30,7 +30,7 @@ Namespace GTA
         End Function
 
         Friend Shared Function PedTypeOf(model As Model) As PedType
-            Dim n = model.Name.ToLowerInvariant()
+            Dim n = If(model.Name, "").ToLowerInvariant()
             If n.Contains("cop") OrElse n.Contains("swat") Then Return PedType.Cop
             Return If(n.StartsWith("f_"), PedType.CivFemale, PedType.CivMale)
         End Function
