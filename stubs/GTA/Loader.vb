@@ -119,22 +119,16 @@ Namespace GTA
             Game.PadJustPressed.Clear()
             For Each k In PressedKeys.ToList()
                 PressedKeys.Remove(k)
-                Game.KeysHeld.Remove(k)
-                KeyUp(k)
+                Key(k, False)
             Next
         End Sub
 
-        Friend Shared Sub KeyDown(k As Keys)
-            Game.KeysHeld.Add(k)
+        ''' <summary>A keyboard key goes down or up: the scripts hear of it.</summary>
+        Friend Shared Sub Key(k As Keys, down As Boolean)
+            If down Then Game.KeysHeld.Add(k) Else Game.KeysHeld.Remove(k)
             For Each s In Scripts.Where(Function(x) Not x.Busy).ToList()
-                Run(s, "KeyDown", Sub() s.RaiseKeyDown(New KeyEventArgs(k)))
-            Next
-        End Sub
-
-        Friend Shared Sub KeyUp(k As Keys)
-            Game.KeysHeld.Remove(k)
-            For Each s In Scripts.Where(Function(x) Not x.Busy).ToList()
-                Run(s, "KeyUp", Sub() s.RaiseKeyUp(New KeyEventArgs(k)))
+                Dim e As New KeyEventArgs(k)
+                If down Then Run(s, "KeyDown", Sub() s.RaiseKeyDown(e)) Else Run(s, "KeyUp", Sub() s.RaiseKeyUp(e))
             Next
         End Sub
 
@@ -215,7 +209,7 @@ Namespace GTA
                     Case "key"
                         Dim k = ParseKey(parts(1))
                         Game.LastKeyInput = DateTime.Now
-                        Host.KeyDown(k)
+                        Host.Key(k, True)
                         Host.PressedKeys.Add(k)
                     Case "hold", "release"
                         Dim gk As GameKey
@@ -223,9 +217,9 @@ Namespace GTA
                             If parts(0).ToLowerInvariant() = "hold" Then Game.GameKeysHeld.Add(gk) Else Game.GameKeysHeld.Remove(gk)
                         ElseIf parts(0).ToLowerInvariant() = "hold" Then
                             Game.LastKeyInput = DateTime.Now
-                            Host.KeyDown(ParseKey(parts(1)))
+                            Host.Key(ParseKey(parts(1)), True)
                         Else
-                            Host.KeyUp(ParseKey(parts(1)))
+                            Host.Key(ParseKey(parts(1)), False)
                         End If
                     Case "pad"
                         Dim b = Integer.Parse(parts(1), Inv)
