@@ -21,7 +21,13 @@ public class GameTests : IDisposable
         barry = (Sprite)f.Controls.Find("Barry", true).Single();
     }
 
-    public void Dispose() => f.Dispose();
+    public void Dispose()
+    {
+        // obstacles keep their own timers after the form is gone: none may reach this Barry later and
+        // set the shared Zapper.CollsioneAvvenuta during another test
+        barry.Left = -1000;
+        f.Dispose();
+    }
 
     static void Pump(Func<bool> done, int ms = 3000)
     {
