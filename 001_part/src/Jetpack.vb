@@ -138,10 +138,10 @@ Partial Public Class Jetpack
         missionBeepID = -1
         timeCreateCopsAgain = 30
 
-        missionTriggerPos = New Vector3(-180, 420, 15)
+        missionTriggerPos = New Vector3(-180, 420, 1)
         missionJPPos = missionTriggerPos
-        missionStartPos = New Vector3(-120, 480, 14)
-        missionMaxTime = 120
+        missionStartPos = New Vector3(-120, 480, 0)
+        missionMaxTime = 60
         missionVehToDestroy = 5
 
         AddHandler Tick, AddressOf general_tick
