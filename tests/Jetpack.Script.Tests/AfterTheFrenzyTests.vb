@@ -118,6 +118,9 @@ Public Class AfterTheFrenzyTests
             Assert.Contains("""> Create Jetpack""", run.Play("script menu", "wait 300", "state"))
             Assert.DoesNotContain("Create Jetpack", run.Play("key Back", "wait 300", "state"))
             Assert.Contains("""> Create Jetpack""", run.Play("console jetpack", "wait 300", "state"))
+            ' The pad's d-pad moves too (button 9 is down, 8 up).
+            Assert.Contains("""> Toggle Jetpack engine On/Off""", run.Play("pad 9", "wait 300", "state"))
+            Assert.Contains("""> Create Jetpack""", run.Play("pad 8", "wait 300", "state"))
 
             Dim stars As String = run.Play("key Up", "key Up", "wait 300", "state")
             Assert.Contains("""> Send cops in Jetpacks after wanted level: 4""", stars)

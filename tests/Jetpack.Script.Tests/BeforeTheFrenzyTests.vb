@@ -19,6 +19,12 @@ Public Class BeforeTheFrenzyTests
             Assert.Contains("You need to make the kill frenzy first", run.Play("key K", "wait 200", "state"))
             Assert.Equal("K", run.Setting("hkEquipJetpack"))
         End Using
+
+        ' A value that names no key leaves the default in force.
+        Using run As New GameRun("[hotkeys]" & vbLf & "hkEquipJetpack=NoSuchKey" & vbLf)
+            run.Load()
+            Assert.Contains("You need to make the kill frenzy first", run.Play("key J", "wait 200", "state"))
+        End Using
     End Sub
 
     <Fact>
