@@ -81,8 +81,7 @@ namespace UnityEngine
         {
             new Shader("Standard", "_Color", "_MainTex", "_Glossiness"),
             new Shader("Sprites/Default", "_Color", "_MainTex"),
-            new Shader("Particles/Standard Unlit", "_Color", "_MainTex"),
-            new Shader("Character", "_Color", "_MainTex", "_ChestTex", "_LegsTex")
+            new Shader("Particles/Standard Unlit", "_Color", "_MainTex")
         };
 
         internal readonly string[] m_properties;
