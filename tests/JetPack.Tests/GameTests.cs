@@ -149,6 +149,25 @@ public class GameTests : IDisposable
     }
 
     [Fact]
+    public void RobotTakenAfterTheCigarFlies()
+    {
+        // take boxes until the cigar (1), then until the robot (0)
+        foreach (int wanted in new[] { 1, 0 })
+            for (int i = 0; i < 40 && f.veicolo != wanted; i++)
+            {
+                var box = OnBarry(new MisteryBox(20, f, barry), 30, 30);
+                Pump(() => box.Parent == null);
+            }
+        Assert.Equal(0, f.veicolo);
+
+        Pump(() => !f.tmrGravita.Enabled);
+        int ground = barry.Top;
+        Space(true);
+        Pump(() => barry.Top <= ground - 20);
+        Assert.True(barry.Top <= ground - 20);
+    }
+
+    [Fact]
     public void ScoreCountsMetresAndAnObstacleComesEveryTwenty()
     {
         int sprites = f.pcbMain.Controls.OfType<Sprite>().Count();

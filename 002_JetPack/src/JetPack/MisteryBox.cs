@@ -77,6 +77,7 @@ namespace JetPack
 
             if (x == 0) //Robot
             {
+                frmGame.puoPremereSpazio = true;
                 frmGame.tmrMov.Enabled = true;
                 frmGame.tmrGravita.Enabled = true;
                 frmGame.veicolo = 0;
