@@ -181,21 +181,20 @@ Namespace GTA
                 If e.Frozen Then e.Vel = Vector3.Zero : e.Pushes = Vector3.Zero : Continue For
                 e.Vel += e.Pushes
                 e.Pushes = Vector3.Zero
+                Dim ped = TryCast(e, Ped)
                 ' a fleeing ped on its feet runs away from the point
-                Dim fleeing = TryCast(e, Ped)
-                If fleeing IsNot Nothing AndAlso DateTime.Now < fleeing.FleeUntil AndAlso Not fleeing.Ragdolled AndAlso
+                If ped IsNot Nothing AndAlso DateTime.Now < ped.FleeUntil AndAlso Not ped.Ragdolled AndAlso
                    e.Pos.Z <= e.RestHeight + 0.05 Then
-                    Dim away = e.Pos - fleeing.FleeFrom
+                    Dim away = e.Pos - ped.FleeFrom
                     away.Z = 0
-                    If away.Length() < fleeing.FleeDistance Then
+                    If away.Length() < ped.FleeDistance Then
                         Dim run = Vector3.Normalize(If(away.Length() < 0.01, Vector3.WorldNorth, away)) * 5.0F
                         e.Vel = New Vector3(run.X, run.Y, e.Vel.Z)
-                        fleeing.HeadingValue = Helper.DirectionToHeading(run)
+                        ped.HeadingValue = Helper.DirectionToHeading(run)
                     End If
                 End If
                 Dim rest = e.RestHeight
                 ' air drag; a ped in control of its body (alive, not ragdolled) also brakes its sideways motion
-                Dim ped = TryCast(e, Ped)
                 Dim keep = CSng(Math.Max(0, 1 - 0.1 * dt))
                 Dim keepFlat = If(ped IsNot Nothing AndAlso Not ped.Ragdolled, CSng(Math.Max(0, 1 - 10 * dt)), keep)
                 e.Vel = New Vector3(e.Vel.X * keepFlat, e.Vel.Y * keepFlat, CSng(e.Vel.Z * keep - Gravity * dt))
@@ -206,10 +205,9 @@ Namespace GTA
                     Dim grip = CSng(Math.Max(0, 1 - 10 * dt))
                     e.Vel = New Vector3(e.Vel.X * grip, e.Vel.Y * grip, 0)
                     If impact > 3 Then MarkCollision(e, all)
-                    Dim p = ped
-                    If p IsNot Nothing AndAlso impact > 12 Then
-                        p.TakeDamage(CInt((impact - 12) * 15), Nothing, p.WorldPos(), DamageKind.Fall)
-                        p.StartRagdoll(1500)
+                    If ped IsNot Nothing AndAlso impact > 12 Then
+                        ped.TakeDamage(CInt((impact - 12) * 15), Nothing, ped.WorldPos(), DamageKind.Fall)
+                        ped.StartRagdoll(1500)
                     End If
                 End If
             Next
