@@ -327,10 +327,12 @@ Namespace GTA
             End Select
         End Function
 
+        ' the bones of the body that bullets hit
+        Friend Shared ReadOnly BodyBones As GTA.Bone() = {GTA.Bone.Pelvis, GTA.Bone.Spine1, GTA.Bone.Spine2, GTA.Bone.Spine3, GTA.Bone.Head}
+
         ''' <summary>The bone nearest a point on the body.</summary>
         Friend Function NearestBone(at As Vector3) As Integer
-            Dim bones = {GTA.Bone.Pelvis, GTA.Bone.Spine1, GTA.Bone.Spine2, GTA.Bone.Spine3, GTA.Bone.Head}
-            Return bones.OrderBy(Function(b) GetBonePosition(b).DistanceTo(at)).First()
+            Return BodyBones.OrderBy(Function(b) GetBonePosition(b).DistanceTo(at)).First()
         End Function
 
         Friend ReadOnly Property Ragdolled As Boolean

@@ -139,7 +139,7 @@ Namespace GTA
                 Dim reach As Single
                 If TypeOf e Is Ped Then
                     Dim p = DirectCast(e, Ped)
-                    points = {Bone.Pelvis, Bone.Spine1, Bone.Spine2, Bone.Spine3, Bone.Head}.Select(Function(b) p.GetBonePosition(b)).
+                    points = Ped.BodyBones.Select(Function(b) p.GetBonePosition(b)).
                         Concat({p.WorldPos() - New Vector3(0, 0, 0.5F)})
                     reach = 0.35F
                 Else
