@@ -135,9 +135,9 @@ Namespace GTA.Native
 
         Shared Sub New()
             ' the session: a single-player one
-            Add("IS_NETWORK_SESSION", Function(a) Session.Network)
-            Add("IS_PARTY_MODE", Function(a) Session.Party)
-            Add("IS_IN_LAN_MODE", Function(a) Session.Lan)
+            Add("IS_NETWORK_SESSION", Function(a) False)
+            Add("IS_PARTY_MODE", Function(a) False)
+            Add("IS_IN_LAN_MODE", Function(a) False)
 
             Add("GET_PED_OBJECT_IS_ATTACHED_TO", Function(a) TryCast(DirectCast(a(0), Entity).Parent, Ped))
             Add("GET_TIME_SINCE_LAST_ARREST", Function(a) If(World.ThePlayer.LastArrest = DateTime.MinValue, -1,
@@ -295,14 +295,6 @@ Namespace GTA.Native
             Played("on_fire_scream", "sound")
             Played("TRIGGER_PTFX_ON_OBJ_BONE", "effect")
         End Sub
-    End Class
-
-    ''' <summary>The kind of game session: the stand-in runs a single-player one.</summary>
-    Friend NotInheritable Class Session
-        Private Sub New()
-        End Sub
-
-        Friend Shared Network As Boolean = False, Party As Boolean = False, Lan As Boolean = False
     End Class
 
 End Namespace
