@@ -273,7 +273,7 @@ Namespace GTA
         Friend LastDamageBone As Integer = -1
         Friend Flags As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly WeaponsOf As value.WeaponCollection
-        Friend Dead As Boolean
+        Friend Dead As Boolean, DiedAt As DateTime
         Friend SecondaryAnim As AnimState
         ' fleeing from a point: until which time, and how far
         Friend FleeFrom As Vector3, FleeDistance As Single, FleeUntil As DateTime
@@ -372,7 +372,7 @@ Namespace GTA
 
         Friend Sub Kill()
             If Dead Then Return
-            Dead = True
+            Dead = True : DiedAt = DateTime.Now
             ' a dead ped's health reads below zero
             HealthValue = Math.Min(HealthValue, -1)
             Anim = Nothing

@@ -18,9 +18,15 @@ Namespace GTA
         Friend Shared ReadOnly PlayerPed As Ped
         Friend Shared ReadOnly ThePlayer As Player
         Friend Const Gravity As Single = 9.81F
+        ' air drag: the slowing, in m/s², at a speed of 1 m/s, growing with the square of the speed (a body falls at
+        ' most about 20 m/s; the jetpack's full climb thrust levels off at about 50 m/s)
+        Friend Const Drag As Single = 0.025F
+        ' where the player starts, and comes back this many seconds after dying
+        Friend Shared ReadOnly Start As New Vector3(0, 0, 1)
+        Friend Const RespawnSeconds As Integer = 5
 
         Shared Sub New()
-            PlayerPed = New Ped(New Model("player"), New Vector3(0, 0, 1), PedType.Player)
+            PlayerPed = New Ped(New Model("player"), Start, PedType.Player)
             Peds.Add(PlayerPed)
             ThePlayer = New Player(PlayerPed)
         End Sub
@@ -195,7 +201,7 @@ Namespace GTA
                 End If
                 Dim rest = e.RestHeight
                 ' air drag; a ped in control of its body (alive, not ragdolled) also brakes its sideways motion
-                Dim keep = CSng(Math.Max(0, 1 - 0.1 * dt))
+                Dim keep = CSng(1 / (1 + Drag * e.Vel.Length() * dt))
                 Dim keepFlat = If(ped IsNot Nothing AndAlso Not ped.Ragdolled, CSng(Math.Max(0, 1 - 10 * dt)), keep)
                 e.Vel = New Vector3(e.Vel.X * keepFlat, e.Vel.Y * keepFlat, CSng(e.Vel.Z * keep - Gravity * dt))
                 e.Pos += e.Vel * CSng(dt)
@@ -225,6 +231,15 @@ Namespace GTA
                                         x.Pos.DistanceTo(PlayerPed.WorldPos()) > 200).ToList()
                 o.Remove()
             Next
+            ' the dead player comes back at the start, as the game brings them back; what they carry stays on them
+            If PlayerPed.Dead AndAlso DateTime.Now.Subtract(PlayerPed.DiedAt).TotalSeconds >= RespawnSeconds Then
+                PlayerPed.DetachNow()
+                PlayerPed.Pos = Start : PlayerPed.Vel = Vector3.Zero
+                PlayerPed.Dead = False : PlayerPed.HealthValue = PlayerPed.MaxHealthValue
+                PlayerPed.RagdollUntil = DateTime.MinValue : PlayerPed.GettingUpUntil = DateTime.MinValue
+                ThePlayer.Wanted = 0
+                Game.Record("effect", "player respawned")
+            End If
             ' a cop standing by a wanted player who stands still arrests them
             If ThePlayer.Wanted >= 1 AndAlso Not PlayerPed.Dead AndAlso Not PlayerPed.Ragdolled AndAlso PlayerPed.Parent Is Nothing AndAlso
                PlayerPed.Pos.Z <= PlayerPed.RestHeight + 0.05 AndAlso PlayerPed.Vel.Length() < 1 Then

@@ -101,6 +101,21 @@ Public Class AfterTheFrenzyTests
     End Sub
 
     <Fact>
+    Public Sub APilotKilledByADiveComesBackWithoutTheJetpackOrTheScriptCamera()
+        Using run As New GameRun(frenzy.Ini)
+            Equipped(run)
+            Dim dead As String = run.Play("hold ShiftKey", "wait 4000", "release ShiftKey", "hold ControlKey", "hold MoveForward",
+                                          "wait 4000", "release ControlKey", "release MoveForward", "state")
+            Assert.Matches("(?m)^player .* dead\r?$", dead)
+            Assert.Contains("player respawned", run.PlayUntil("player respawned", 10, "wait 1000", "state"))
+            Dim back As String = run.Play("wait 500", "state")
+            Assert.Matches("(?m)^player .* health 200 armor 0 wanted 0\r?$", back)
+            Assert.DoesNotContain("carries jp_base", back)
+            Assert.DoesNotContain("(script camera)", back)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnarmedAimSpinsAndAttackFiresTheMinigun()
         Using run As New GameRun(frenzy.Ini)
             Equipped(run)
