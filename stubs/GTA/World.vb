@@ -235,7 +235,7 @@ Namespace GTA
             If PlayerPed.Dead AndAlso DateTime.Now.Subtract(PlayerPed.DiedAt).TotalSeconds >= RespawnSeconds Then
                 PlayerPed.DetachNow()
                 PlayerPed.Pos = Start : PlayerPed.Vel = Vector3.Zero
-                PlayerPed.Dead = False : PlayerPed.HealthValue = PlayerPed.MaxHealthValue
+                PlayerPed.Health = PlayerPed.MaxHealthValue
                 PlayerPed.RagdollUntil = DateTime.MinValue : PlayerPed.GettingUpUntil = DateTime.MinValue
                 ThePlayer.Wanted = 0
                 Game.Record("effect", "player respawned")
