@@ -88,6 +88,30 @@ public class GameTests : IDisposable
     }
 
     [Fact]
+    public void ZapperAndCoinAlreadyPastBarryDoNotTouchHim()
+    {
+        var zapper = OnBarry(new Zapper(20, f, barry), 30, 90);
+        var coin = OnBarry(new Moneta(barry, 20, f, 2) { Tag = "moneta" }, 25, 25);
+        zapper.Left = coin.Left = barry.Left - 32; // at his height, their right edges just behind him
+        Pump(() => zapper.Left < 0 && coin.Left < 0);
+        Assert.False(f.BarryMorto);
+        Assert.Equal(0, f.moneteRaccolte);
+    }
+
+    [Fact]
+    public void CoinThatLeftTheScreenIsNoLongerTicked()
+    {
+        var coin = OnBarry(new Moneta(barry, 20, f, 2), 25, 25);
+        coin.Position(-20, 0);
+        var timer = typeof(Moneta).GetField("tMov", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+        Func<bool> ticked = () => typeof(System.Windows.Forms.Timer).GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
+            .Select(x => x.GetValue(timer)).OfType<EventHandler>().Any(h => h.GetInvocationList().Any(d => d.Target == coin));
+        Assert.True(ticked());
+        Pump(() => coin.Parent == null);
+        Assert.False(ticked());
+    }
+
+    [Fact]
     public void ShieldAbsorbsAZapperInsteadOfKilling()
     {
         OnBarry(new Moneta(barry, 20, f, 2) { Tag = "scudo" }, 25, 25);

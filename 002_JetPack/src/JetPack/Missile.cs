@@ -99,12 +99,13 @@ namespace JetPack
             {
                 tMov.Enabled = false;
                 frmGame.pcbMain.Controls.Remove(this);
+                Dispose();
             }
 
 
             // Horizontal hit when the missile's left edge reaches Barry's right edge minus 20 px
-            // and is still on screen; the vertical test uses Barry.Width as his height.
-            if (!missileCoplito && ((Left <= Barry.Left + Barry.Width - 20 && Left >= 0) && (Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
+            // and is still on screen.
+            if (!missileCoplito && ((Left <= Barry.Left + Barry.Width - 20 && Left >= 0) && (Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
             {
                 if(frmGame.scudo == false)
                 {
@@ -202,6 +203,7 @@ namespace JetPack
         private void InitializeComponent()
         {
             components = new System.ComponentModel.Container();
+            components.Add(tRicerca); components.Add(tTransizione); components.Add(tMov);
         }
 
     }

@@ -55,7 +55,7 @@ namespace JetPack
 
                 // Same overlap test as coins, without the 20 px margin that missiles and zappers
                 // use.
-                if (BoxColpita == false && ((Left <= Barry.Left + Barry.Width && Left >= 0) && (Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
+                if (BoxColpita == false && ((Left <= Barry.Left + Barry.Width && Left + Width >= Barry.Left) && (Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
                 {
                     BoxHittata();
                 }

@@ -73,6 +73,7 @@ namespace JetPack
                 if (Left <= -Width) //Verifico se si trova fuori dalla visuale
                 {
                     MonetaUscita = true;
+                    tMov.Tick -= TMov_Tick;
                     // When the last coin of a row leaves the screen, the static flag lets a new
                     // row be placed.
                     if(indiceMoneta == 4) { monete = true; } //Rendo le moneta di nuovo true affinchè si svolge nuovamente tutto in maniera casuale 
@@ -87,8 +88,7 @@ namespace JetPack
                 {
                     creataMonetaVicino = true;
                     // The child gets the next index, so a row starting at 0 stops at index 4.
-                    indiceMoneta++;
-                    Moneta m2 = new Moneta(Barry, velocitaMoneta, frmGame, indiceMoneta);
+                    Moneta m2 = new Moneta(Barry, velocitaMoneta, frmGame, indiceMoneta + 1);
                     m2.Position(Left + Width + 10, Top);
                     m2.Width = 25;
                     m2.Height = 25;
@@ -105,7 +105,7 @@ namespace JetPack
                     frmGame.pcbMain.Controls.Add(m2);
                 }
 
-                if (Enabled && MonetaGiaColpita == false && ((Left <= Barry.Left + Barry.Width && Left >= 0) && (Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height) )) { //Collisione
+                if (Enabled && MonetaGiaColpita == false && ((Left <= Barry.Left + Barry.Width && Left + Width >= Barry.Left) && (Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height) )) { //Collisione
 
                     // A shield is not given while Barry is in a vehicle, but it still counts as a
                     // coin pickup.

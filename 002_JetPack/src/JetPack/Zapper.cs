@@ -52,6 +52,7 @@ namespace JetPack
                 // index goes down by one.
                 frmGame.zappers.Remove(this);
                 frmGame.IndiceUltimoZapper--;
+                Dispose();
             }
 
             if (CollsioneAvvenuta == true)
@@ -64,9 +65,8 @@ namespace JetPack
             {
 
                 // Horizontal overlap is tested both ways: the zapper's left edge inside Barry's
-                // span (minus 20 px), or Barry's left edge inside the zapper; the vertical test
-                // uses Barry.Width as his height.
-                if ( ((Left <= Barry.Left + Barry.Width - 20 && Left >= 0) || (Barry.Left >= Left && Barry.Left <= Left + Width)) && ((Barry.Top + Barry.Width >= Top && Barry.Top <= Top + Height) ) )
+                // span (minus 20 px), or Barry's left edge inside the zapper.
+                if ( ((Left <= Barry.Left + Barry.Width - 20 && Left >= Barry.Left) || (Barry.Left >= Left && Barry.Left <= Left + Width)) && ((Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height) ) )
                 {
                     if (frmGame.scudo == false)
                     {
@@ -161,6 +161,7 @@ namespace JetPack
         private void InitializeComponent()
         {
             components = new System.ComponentModel.Container();
+            components.Add(tMov); components.Add(tFace);
         }
 
     }
