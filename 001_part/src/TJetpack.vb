@@ -248,6 +248,7 @@ Public Class TJetpack
                     Script.Wait(10)
                 Loop
             End If
+            Me.jetpackEquipped = True
             ' Equipping without the engine leaves objAux frozen and without collision, so it stays
             ' inert until turnOnJetpack.
             If bEquip Then
@@ -264,8 +265,6 @@ Public Class TJetpack
                     UI.ShowSubtitle("Hold " & getControlName(22) & " to toggle Jetpack engine on/off.")
                 End If
             End If
-            bJetPackOn = bEquip
-            Me.jetpackEquipped = True
         Catch ex As Exception
             ' On failure the jetpack counts as not equipped, and the screen is faded back in so it
             ' is not left black.
