@@ -193,16 +193,18 @@ Partial Public Class Jetpack
                         If bPlayingWeaponChange Then
                             bPlayingWeaponChange = myNative.isPlayingAnim(driver, asMain.Name, "weapon_change", 0.95)
                             ' When the change animation ends, a real weapon change reselects the
-                            ' weapon. A fake reload instead refills the clip, but only if the clip
-                            ' is not full and reserve ammo remains.
+                            ' weapon. A fake reload instead moves reserve rounds into the clip, up
+                            ' to a full clip, but only if the clip is not full and reserve ammo
+                            ' remains.
                             If bPlayingWeaponChange = False Then
                                 If bFakeWeaponReload = False Then
                                     currentWeapon.Select()
                                 Else
                                     bFakeWeaponReload = False
                                     If currentWeapon.AmmoInClip < currentWeapon.MaxAmmoInClip AndAlso currentWeapon.Ammo > 0 Then
-                                        currentWeapon.AmmoInClip = currentWeapon.MaxAmmoInClip
-                                        currentWeapon.Ammo -= currentWeapon.AmmoInClip
+                                        Dim added As Integer = Math.Min(currentWeapon.MaxAmmoInClip - currentWeapon.AmmoInClip, currentWeapon.Ammo)
+                                        currentWeapon.AmmoInClip += added
+                                        currentWeapon.Ammo -= added
                                         playSoundFromPed("aud_event_mp5k_reload_cock", driver, -1)
                                     End If
                                 End If
