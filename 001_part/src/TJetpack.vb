@@ -835,12 +835,12 @@ Public Class TJetpack
                     If Not tmpShooting Then
                         timerWaitAttackAgain = Now()
                     End If
+                    If Now().Subtract(timerWaitAttackAgain).TotalMilliseconds < 1000 Then
+                        tmpShooting = True
+                    End If
                 Else
                     timerWaitAttackAgain = Now()
                     tmpShooting = False
-                End If
-                If Now().Subtract(timerWaitAttackAgain).TotalMilliseconds < 1000 Then
-                    tmpShooting = True
                 End If
             Else
                 tmpShooting = False
