@@ -884,6 +884,7 @@ Public Class TJetpack
         If Not canStealVeh Then Exit Sub
         ' One attempt per detection: stealVehTick must set the flag again.
         canStealVeh = False
+        If Not Exists(closerVeh) Then Exit Sub
 
         Dim isInBike As Boolean
         With Me.closerVeh
