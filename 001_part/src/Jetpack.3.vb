@@ -107,6 +107,12 @@ Partial Public Class Jetpack
                 fakeKeyDown(hkToggleJetpackEngineOnOff)
             End If
 
+            ' Checked before this tick's shot, so a new rocket restarts the one-second window.
+            If restoreExplosionProof AndAlso Now.Subtract(timeRestoreExplosionProof).TotalMilliseconds > 1000 Then
+                restoreExplosionProof = False
+                Player.Character.MakeProofTo(False, False, False, False, False)
+            End If
+
             If Exists([playerJetPack]) AndAlso [playerJetPack].bEngineOn Then
 
                 ' Drawn at last tick's crosshair position, before this tick's aim update.
@@ -249,12 +255,6 @@ Partial Public Class Jetpack
                     End If
                 End If
 
-                ' Checked before this tick's shot, so a new rocket restarts the one-second window.
-                If restoreExplosionProof AndAlso Now.Subtract(timeRestoreExplosionProof).TotalMilliseconds > 1000 Then
-                    restoreExplosionProof = False
-                    Player.Character.MakeProofTo(False, False, False, False, False)
-                End If
-
                 If bAttackDown Then
                     ' Only minigun mode without aim skips firing. Holding attack also sets
                     ' bAimDown, so this block runs whenever attack is held.
@@ -296,8 +296,8 @@ Partial Public Class Jetpack
                                 playerCamRotRecoil.Z = (-0.15 + TRandom.NextDouble() * 0.15)
                             End If
 
-                            ' Firing a rocket launcher turns on the third proof flag. The branch
-                            ' at the top of this block turns it off about one second later.
+                            ' Firing a rocket launcher turns on the third proof flag. The check
+                            ' before the engine block turns it off about one second later.
                             If Player.Character.Weapons.Current = GTA.Weapon.Heavy_RocketLauncher Then
                                 restoreExplosionProof = True
                                 timeRestoreExplosionProof = Now
