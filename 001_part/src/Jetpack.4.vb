@@ -202,6 +202,7 @@ Partial Public Class Jetpack
                         Dim VelZ As Double = vel.Z
                         vel = vel * 0.9F
                         vel.Z = CSng(VelZ)
+                        driver.Velocity = vel
                     Else
                         groundDistToKeep = 10.0
                     End If
