@@ -251,6 +251,16 @@ Partial Public Class Jetpack
                     recoil = 0.15
                     iDir = jBase.Direction * -1
                 End If
+                Select Case curWeapon
+
+                    ' These weapons get an 800 ms interval and shotgun recoil whatever their slot.
+                    Case Weapon.Shotgun_Baretta, Weapon.Episodic_10, Weapon.Episodic_11,
+                         Weapon.Episodic_2, Weapon.Episodic_6
+                        shootInterval = 800
+                        recoil = 0.15
+                        iDir = jBase.Direction * -1
+
+                End Select
 
 
                 ' drop shoot if not finished previous shoot animation
@@ -265,16 +275,6 @@ Partial Public Class Jetpack
                 '---------------------------------------------------------------
                 '  AIM => MANAGE THE PED DIRECTION (FOR SHOOT ANIM)
                 '---------------------------------------------------------------
-                Select Case curWeapon
-
-                    ' These weapons get an 800 ms interval and shotgun recoil whatever their slot.
-                    Case Weapon.Shotgun_Baretta, Weapon.Episodic_10, Weapon.Episodic_11,
-                         Weapon.Episodic_2, Weapon.Episodic_6
-                        shootInterval = 800
-                        recoil = 0.15
-                        iDir = jBase.Direction * -1
-
-                End Select
                 inertiaDir = iDir
 
                 ' The target is raised 0.4 before the direction is normalised.
