@@ -343,7 +343,7 @@ Partial Public Class Jetpack
                                         End If
                                         bWaitCollisionEnds = False
                                     Else
-                                        If diff > -0.5 Then
+                                        If diff >= -2.5 Then
                                             driver.Animation.Play(asMain, "small_col", 8.0F, AnimationFlags.Unknown01)
                                             bWaitCollisionEnds = True
                                         End If
