@@ -308,7 +308,7 @@ Partial Public Class Jetpack
         End If
         If missionDisabled Then
 
-            missionDisabled = (myNative.mainSettings.settingsGetString("forceKillFrenzyEnabled", "general", "0", True) = "1")
+            missionDisabled = (myNative.mainSettings.settingsGetString("forceKillFrenzyEnabled", "general", "0", True) <> "1")
         End If
         ' Defaults to 1 when the setting is absent.
         forceMultiplier = myNative.mainSettings.settingsGetDouble("forceMultiplier", "general", forceMultiplier, True)
