@@ -299,7 +299,7 @@ Public Class TJetpack
             clearObjects(getPack.Hash, user.Position, 1)
             Dim obj0 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
 
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj0)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj0, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj0, New Vector3(0.025, -0.12, 0.38), New Vector3(0.05, -0.165, 0.02), New Vector3(0, 0, 0), New Vector3(180, -90, 0)))
 
@@ -307,7 +307,7 @@ Public Class TJetpack
             getPack.Request()
             clearObjects(getPack.Hash, user.Position, 1)
             Dim obj1 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj1)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj1, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj1, New Vector3(0, 0, 0), New Vector3(-0.38, -0.325, 0), New Vector3(0, 0, 0), New Vector3(180, -90, 0)))
@@ -316,7 +316,7 @@ Public Class TJetpack
             getPack.Request()
             clearObjects(getPack.Hash, user.Position, 1)
             Dim obj2 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj2)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj2, boneID)
 
 
             ' This third piece becomes jpbase, the body the other pieces hang from when the pack
@@ -329,7 +329,7 @@ Public Class TJetpack
             getNtstick.Request()
             clearObjects(getNtstick.Hash, user.Position, 1)
             Dim obj3 As Prop = World.CreateProp(getNtstick, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj3)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj3, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj3, New Vector3(-0.28, -0.2, -0.3), New Vector3(-0.3, 0.42, 0.28), New Vector3(-10, 0, -90), New Vector3(98, 0, 20)))
@@ -338,7 +338,7 @@ Public Class TJetpack
             getNtstick.Request()
             clearObjects(getNtstick.Hash, user.Position, 1)
             Dim obj4 As Prop = World.CreateProp(getNtstick, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj4)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj4, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj4, New Vector3(0.28, -0.2, -0.3), New Vector3(-0.3, 0.42, -0.34), New Vector3(10, 0, -90), New Vector3(75, 0, 20)))
@@ -347,7 +347,7 @@ Public Class TJetpack
             getHelice.Request()
             clearObjects(getHelice.Hash, user.Position, 1)
             Dim obj5 As Prop = World.CreateProp(getHelice, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj5)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj5, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj5, New Vector3(0, 0, 0), New Vector3(-0.125, -0.08, 0.205), New Vector3(0, 0, 0), New Vector3(15, 0, 0)))
 
@@ -355,7 +355,7 @@ Public Class TJetpack
             getHelice.Request()
             clearObjects(getHelice.Hash, user.Position, 1)
             Dim obj6 As Prop = World.CreateProp(getHelice, getCreationPos(), False, False)
-            Native.Function.Call(CType(5949884333633149191UL, Hash), objAux, obj6)
+            Native.Function.Call(CType(5949884333633149191UL, Hash), obj6, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj6, New Vector3(0, 0, 0), New Vector3(-0.125, -0.08, -0.205), New Vector3(0, 0, 0), New Vector3(-15, 0, 0)))
 
