@@ -515,7 +515,6 @@ Public Class TJetpack
             soundID = Native.Function.Call(Of Integer)(Hash.GET_SOUND_ID)
         Else
             If bStartSound Then
-                bStartSound = False
                 playSoundFromEntity(soundID, "Woosh_02", objSoundAux, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
             End If
         End If
