@@ -899,10 +899,10 @@ Public Class TJetpack
                 user.Task.ClearAllImmediately()
                 Dim tmpPed As Ped = Me.closerVeh.GetPedOnSeat(VehicleSeat.Driver)
 
-                Dim pos As Vector3 = closerVeh.GetOffsetFromWorldCoords(tmpPed.Position)
+                Dim pos As Vector3 = tmpPed.GetOffsetInWorldCoords(Vector3.Zero)
 
 
-                Dim openPos As Vector3 = pos
+                Dim openPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, closerVeh, pos.X, pos.Y, pos.Z)
                 openPos.X -= 1.0F
                 Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, Me.closerVeh, 0, 0, 0)
                 ' Collision is off while the user is attached to the vehicle. Every exit path
