@@ -5,11 +5,6 @@ Imports System.Drawing
 Partial Public Class Jetpack
     Inherits Script
 
-    'My common stuff
-    'Missions texture
-
-    'My keys
-
     ''' <summary>
     ''' Constantly called by GTA.Script
     ''' </summary>
@@ -41,8 +36,8 @@ Partial Public Class Jetpack
         ' other jetpacks are torn down once per respawn.
         If Not playerWasAlive AndAlso bPlayerAlive Then
             drawCrosshair = False
-            If Exists([playerJetPack]) Then
-                [playerJetPack].delete()
+            If Exists(playerJetPack) Then
+                playerJetPack.delete()
                 playerJetPack = Nothing
                 Player.Character.Task.ClearAllImmediately()
             End If
@@ -73,9 +68,9 @@ Partial Public Class Jetpack
                 Catch
                 End Try
             Next i
-            If Exists([playerJetPack]) AndAlso [playerJetPack].bEngineOn Then
+            If Exists(playerJetPack) AndAlso playerJetPack.bEngineOn Then
                 turnOnPlayerJp = True
-                [playerJetPack].turnEngineOff()
+                playerJetPack.turnEngineOff()
             End If
 
             deactivateCam()
@@ -84,9 +79,9 @@ Partial Public Class Jetpack
             ' On resume, the engine is restarted only if it was running when the pause began.
             If scriptWasPaused Then
                 scriptWasPaused = False
-                If turnOnPlayerJp AndAlso Exists([playerJetPack]) Then
+                If turnOnPlayerJp AndAlso Exists(playerJetPack) Then
                     Try
-                        [playerJetPack].turnEngineOn()
+                        playerJetPack.turnEngineOn()
                     Catch
                     End Try
                 End If
@@ -113,7 +108,7 @@ Partial Public Class Jetpack
                 Player.Character.MakeProofTo(False, False, False, False, False)
             End If
 
-            If Exists([playerJetPack]) AndAlso [playerJetPack].bEngineOn Then
+            If Exists(playerJetPack) AndAlso playerJetPack.bEngineOn Then
 
                 ' Drawn at last tick's crosshair position, before this tick's aim update.
                 If drawCrosshair Then myNative.drawGameCrosshair(crosshairPos, 1, Color.White)
@@ -123,46 +118,46 @@ Partial Public Class Jetpack
                 ' down. Each multiplier is capped at 1.2 while aiming, and values already below
                 ' 1.2 are kept.
                 If bAimDown Then
-                    [playerJetPack].accelBwdMulti = Math.Min(1.2, [playerJetPack].accelBwdMulti)
-                    [playerJetPack].accelFwdMulti = Math.Min(1.2, [playerJetPack].accelFwdMulti)
-                    [playerJetPack].accelDownMulti = Math.Min(1.2, [playerJetPack].accelDownMulti)
-                    [playerJetPack].accelUpMulti = Math.Min(1.2, [playerJetPack].accelUpMulti)
-                    [playerJetPack].accelLeftMulti = Math.Min(1.2, [playerJetPack].accelLeftMulti)
-                    [playerJetPack].accelRightMulti = Math.Min(1.2, [playerJetPack].accelRightMulti)
+                    playerJetPack.accelBwdMulti = Math.Min(1.2, playerJetPack.accelBwdMulti)
+                    playerJetPack.accelFwdMulti = Math.Min(1.2, playerJetPack.accelFwdMulti)
+                    playerJetPack.accelDownMulti = Math.Min(1.2, playerJetPack.accelDownMulti)
+                    playerJetPack.accelUpMulti = Math.Min(1.2, playerJetPack.accelUpMulti)
+                    playerJetPack.accelLeftMulti = Math.Min(1.2, playerJetPack.accelLeftMulti)
+                    playerJetPack.accelRightMulti = Math.Min(1.2, playerJetPack.accelRightMulti)
                 End If
 
                 ' Each axis pair is exclusive, and forward, left and up win when both keys are
                 ' held.
                 If myNative.isGameKeyDown(GameKey.MoveForward) Then
-                    [playerJetPack].accelerate([playerJetPack].accelFwdMulti, 0.006)
-                    [playerJetPack].moveForward(0)
+                    playerJetPack.accelerate(playerJetPack.accelFwdMulti, 0.006)
+                    playerJetPack.moveForward(0)
                 ElseIf myNative.isGameKeyDown(GameKey.MoveBackward) Then
-                    [playerJetPack].accelerate([playerJetPack].accelBwdMulti, 0.006)
-                    [playerJetPack].moveBackward()
+                    playerJetPack.accelerate(playerJetPack.accelBwdMulti, 0.006)
+                    playerJetPack.moveBackward()
                 End If
 
                 If myNative.isGameKeyDown(GameKey.MoveLeft) Then
-                    [playerJetPack].accelerate([playerJetPack].accelLeftMulti, 0.006)
-                    [playerJetPack].rollLeft()
+                    playerJetPack.accelerate(playerJetPack.accelLeftMulti, 0.006)
+                    playerJetPack.rollLeft()
                 ElseIf myNative.isGameKeyDown(GameKey.MoveRight) Then
-                    [playerJetPack].accelerate([playerJetPack].accelRightMulti, 0.006)
-                    [playerJetPack].rollRight()
+                    playerJetPack.accelerate(playerJetPack.accelRightMulti, 0.006)
+                    playerJetPack.rollRight()
                 End If
 
                 If GTA.Game.isKeyPressed(hkGoUp) OrElse myControl.isButtonDown(xhkGoUp, 0) Then
-                    [playerJetPack].accelerate([playerJetPack].accelUpMulti, 0.006)
+                    playerJetPack.accelerate(playerJetPack.accelUpMulti, 0.006)
                     ' Moving forward or backward adds a second push of 0.008, so the vertical push
                     ' totals 0.014 in that tick.
-                    If [playerJetPack].isMovingForward OrElse [playerJetPack].isMovingBackward Then
-                        [playerJetPack].accelerate([playerJetPack].accelUpMulti, 0.008)
+                    If playerJetPack.isMovingForward OrElse playerJetPack.isMovingBackward Then
+                        playerJetPack.accelerate(playerJetPack.accelUpMulti, 0.008)
                     End If
-                    [playerJetPack].moveUp(0)
+                    playerJetPack.moveUp(0)
                 ElseIf GTA.Game.isKeyPressed(hkGoDown) OrElse myControl.isButtonDown(xhkGoDown, 0) Then
-                    [playerJetPack].accelerate([playerJetPack].accelDownMulti, 0.006)
-                    If [playerJetPack].isMovingForward OrElse [playerJetPack].isMovingBackward Then
-                        [playerJetPack].accelerate([playerJetPack].accelDownMulti, 0.008)
+                    playerJetPack.accelerate(playerJetPack.accelDownMulti, 0.006)
+                    If playerJetPack.isMovingForward OrElse playerJetPack.isMovingBackward Then
+                        playerJetPack.accelerate(playerJetPack.accelDownMulti, 0.008)
                     End If
-                    [playerJetPack].moveDown()
+                    playerJetPack.moveDown()
                 End If
 
                 If myNative.isGameKeyDown(GameKey.LookBehind) Then
@@ -172,10 +167,10 @@ Partial Public Class Jetpack
                 ' gap in key reads does not drop it.
                 bLookingBehind = Now.Subtract(timelookBehindDown).TotalMilliseconds < 100
 
-                If Not bLookingBehind AndAlso Not [playerJetPack].randomDriving Then
+                If Not bLookingBehind AndAlso Not playerJetPack.randomDriving Then
                     ' Steers toward a point 2 units along the camera direction, so the jetpack
                     ' faces where the camera looks.
-                    [playerJetPack].turnTo(Player.Character.Position + GTA.Game.CurrentCamera.Direction * 2)
+                    playerJetPack.turnTo(Player.Character.Position + GTA.Game.CurrentCamera.Direction * 2)
                 End If
 
                 camTick()
@@ -184,9 +179,9 @@ Partial Public Class Jetpack
 
                 Dim pRagdoll As Boolean = Player.Character.isRagdoll
                 ' Ragdoll blocks both attack and aim. Attacking also counts as aiming.
-                bAttackDown = If(Not pRagdoll AndAlso myNative.isGameKeyDown(GameKey.Attack), True, False)
+                bAttackDown = Not pRagdoll AndAlso myNative.isGameKeyDown(GameKey.Attack)
 
-                bAimDown = If(Not pRagdoll AndAlso (bAttackDown OrElse myNative.isGameKeyDown(GameKey.Aim)), True, False)
+                bAimDown = Not pRagdoll AndAlso (bAttackDown OrElse myNative.isGameKeyDown(GameKey.Aim))
 
                 Dim targetPosV3 As GTA.Vector3
 
@@ -203,17 +198,17 @@ Partial Public Class Jetpack
                         camRot.X += 10
                     End If
 
-                    If [playerJetPack].minigunMode Then
+                    If playerJetPack.minigunMode Then
                         ' The minigun pitch is clamped to plus or minus minigunMaxRot; for
                         ' example, with 30 a pitch of 45 becomes 30 and -50 becomes -30.
                         If camRot.X > 0 Then
-                            camRot.X = Math.Min(camRot.X, [playerJetPack].minigunMaxRot)
+                            camRot.X = Math.Min(camRot.X, playerJetPack.minigunMaxRot)
                         ElseIf camRot.X < 0 Then
-                            camRot.X = Math.Max(camRot.X, [playerJetPack].minigunMaxRot * -1)
+                            camRot.X = Math.Max(camRot.X, playerJetPack.minigunMaxRot * -1)
                         End If
                     End If
 
-                    If [playerJetPack].minigunMode Then
+                    If playerJetPack.minigunMode Then
                         shootRot.Y = camRot.Y
                         shootRot.Z = camRot.Z
                         ' In minigun mode only the pitch eases toward the camera by mgRotEase. Yaw
@@ -225,12 +220,12 @@ Partial Public Class Jetpack
 
                     Dim aimPosV3 As GTA.Vector3 = Game.CurrentCamera.Position + GTA.Helper.RotationToDirection(shootRot) * 25
 
-                    [playerJetPack].aimAt(aimPosV3)
+                    playerJetPack.aimAt(aimPosV3)
 
                     ' With the left minigun present, the crosshair follows that barrel's own
                     ' rotation, not the camera.
-                    If [playerJetPack].minigunMode AndAlso Exists([playerJetPack].minigunL) Then
-                        targetPosV3 = [playerJetPack].minigunL.Position + GTA.Helper.RotationToDirection([playerJetPack].minigunL.Rotation) * 25
+                    If playerJetPack.minigunMode AndAlso Exists(playerJetPack.minigunL) Then
+                        targetPosV3 = playerJetPack.minigunL.Position + GTA.Helper.RotationToDirection(playerJetPack.minigunL.Rotation) * 25
                     Else
                         targetPosV3 = Game.CurrentCamera.Position + GTA.Helper.RotationToDirection(shootRot) * 25
                     End If
@@ -258,8 +253,8 @@ Partial Public Class Jetpack
                 If bAttackDown Then
                     ' Only minigun mode without aim skips firing. Holding attack also sets
                     ' bAimDown, so this block runs whenever attack is held.
-                    If Not ([playerJetPack].minigunMode AndAlso (Not bAimDown OrElse Not [playerJetPack].minigunMode)) Then
-                        If Not [playerJetPack].minigunMode Then
+                    If Not (playerJetPack.minigunMode AndAlso (Not bAimDown OrElse Not playerJetPack.minigunMode)) Then
+                        If Not playerJetPack.minigunMode Then
                             Dim camRotV3 As GTA.Vector3 = Game.CurrentCamera.Rotation
                             If bLookingBehind Then
                                 camRotV3 = GTA.Helper.DirectionToRotation(Player.Character.Direction, 0)
@@ -276,7 +271,7 @@ Partial Public Class Jetpack
                         ' Scatter for non-minigun shots at the chosen ped: up to 0.3 around the
                         ' root bone in a vehicle, 0.15 on foot, plus 0 to just under 1 unit
                         ' upward.
-                        If Not [playerJetPack].minigunMode AndAlso Exists(closerTarget) Then
+                        If Not playerJetPack.minigunMode AndAlso Exists(closerTarget) Then
                             'Vehicle driver is harder to hit
                             If Exists(closerTarget.CurrentVehicle) Then
                                 targetPosV3 = closerTarget.GetBonePosition(Bone.Root).Around(0.3) + GTA.Vector3.WorldUp * TRandom.NextDouble()
@@ -285,8 +280,8 @@ Partial Public Class Jetpack
                             End If
                         End If
 
-                        If [playerJetPack].shootAt(targetPosV3) Then
-                            If Not [playerJetPack].minigunMode Then
+                        If playerJetPack.shootAt(targetPosV3) Then
+                            If Not playerJetPack.minigunMode Then
                                 ' Recoil per shot lies in [-0.7, 0) per axis; for example,
                                 ' NextDouble 0.5 gives -0.35. The minigun uses [-0.15, 0).
                                 playerCamRotRecoil.X = (-0.7 + TRandom.NextDouble() * 0.7)
@@ -305,7 +300,7 @@ Partial Public Class Jetpack
                             End If
                         End If
 
-                        If [playerJetPack].minigunMode Then
+                        If playerJetPack.minigunMode Then
                             myNative.scarePeds(Player.Character.Position, 40, 2, Nothing)
                             If Exists(closerTarget) Then
                                 myNative.scarePedsAux(closerTarget.Position, 15, 2, Player.Character)
@@ -345,14 +340,12 @@ Partial Public Class Jetpack
 
     Private Sub t500msecTick()
         ' Runs at most once per 500 ms. The target list is rebuilt only while aiming.
-        If Now.Subtract(timer1).TotalMilliseconds <= 500 Then
+        If Now.Subtract(timer500ms).TotalMilliseconds <= 500 Then
             Exit Sub
         End If
-        timer1 = Now
+        timer500ms = Now
         If bAimDown Then
             targetsList.Clear()
-            Dim currentPedsHealth As Double = 0
-            Dim currentBestTarget As GTA.Ped = Nothing
             ' The search sphere is centred 26 units ahead along the camera with radius 50. The
             ' local player and dead peds are skipped. Each ped is checked inside its own Try.
             For Each obj As GTA.Ped In World.GetPeds(Player.Character.Position + Game.CurrentCamera.Direction * 26, 50)
@@ -402,7 +395,7 @@ Partial Public Class Jetpack
             If playerCamRot.X > 40 Then playerCamRot.X = 40
             ' While aiming the minigun, the lowest allowed pitch is raised to -minigunMaxRot,
             ' matching the clamp used for the shot.
-            If Exists([playerJetPack]) AndAlso [playerJetPack].minigunMode AndAlso [playerJetPack].aiming AndAlso playerCamRot.X < [playerJetPack].minigunMaxRot * -1 Then playerCamRot.X = [playerJetPack].minigunMaxRot * -1
+            If Exists(playerJetPack) AndAlso playerJetPack.minigunMode AndAlso playerJetPack.aiming AndAlso playerCamRot.X < playerJetPack.minigunMaxRot * -1 Then playerCamRot.X = playerJetPack.minigunMaxRot * -1
             ' Yaw snaps across the boundary rather than wrapping by the overshoot, e.g. 361.5
             ' becomes 0 and -0.2 becomes 360.
             If playerCamRot.Z > 360 Then playerCamRot.Z = 0
@@ -416,7 +409,7 @@ Partial Public Class Jetpack
             Dim planeV As GTA.Vector3 = GTA.Vector3.Zero
             If bAimDown Then
                 offsetMult = -2
-                Dim spacePlaneDir As GTA.Vector3 = Helper.HeadingToDirection([playerJetPack].jBase.Heading + 40)
+                Dim spacePlaneDir As GTA.Vector3 = Helper.HeadingToDirection(playerJetPack.jBase.Heading + 40)
                 planeV = spacePlaneDir * -0.5
                 planeV.Z = 0.55
             End If
@@ -431,13 +424,13 @@ Partial Public Class Jetpack
                 Native.Function.Call("unATTACH_CAM", camAux)
                 ' In driver mode the camera follows the ped, otherwise the jetpack base object.
                 ' Driver mode also raises the offset by 0.25.
-                If [playerJetPack].bDriverMode Then
+                If playerJetPack.bDriverMode Then
                     Native.Function.Call("ATTACH_CAM_TO_ped", camAux, Player.Character)
                 Else
-                    Native.Function.Call("ATTACH_CAM_TO_OBJECT", camAux, [playerJetPack].jBase)
+                    Native.Function.Call("ATTACH_CAM_TO_OBJECT", camAux, playerJetPack.jBase)
                 End If
                 Native.Function.Call("SET_CAM_ATTACH_OFFSET_IS_RELATIVE", camAux, False)
-                If [playerJetPack].bDriverMode Then
+                If playerJetPack.bDriverMode Then
                     Native.Function.Call("SET_CAM_ATTACH_OFFSET", camAux, offsetV.X, offsetV.Y, offsetV.Z + 0.25)
                 Else
                     Native.Function.Call("SET_CAM_ATTACH_OFFSET", camAux, offsetV.X, offsetV.Y, offsetV.Z)
@@ -446,7 +439,7 @@ Partial Public Class Jetpack
                 camAux.Activate()
 
             Else
-                If [playerJetPack].bDriverMode Then
+                If playerJetPack.bDriverMode Then
                     Native.Function.Call("SET_CAM_ATTACH_OFFSET", camAux, offsetV.X, offsetV.Y, offsetV.Z + 0.25)
                 Else
                     Native.Function.Call("SET_CAM_ATTACH_OFFSET", camAux, offsetV.X, offsetV.Y, offsetV.Z)
@@ -545,7 +538,7 @@ Partial Public Class Jetpack
         Private targetPos As GTA.Vector3
 
         Private pedGunObj As GTA.Object
-        Private pedGunCFg As SomeNativeCalls.TWeaponsCfg
+        Private pedGunCfg As SomeNativeCalls.TWeaponsCfg
 
         Public driverBlip As GTA.Blip
 

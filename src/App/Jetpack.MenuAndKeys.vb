@@ -10,26 +10,11 @@ Imports NAudio.Wave
 Partial Public Class Jetpack
     Inherits Script
 
-    'The GUI of the mod
-
-    'The Utilities class
-    'The Menu class
-
-    'The player animation set to equip/remove the jetpack
-
-    'Independent cam
-    'if the mod was added to the mod list
-
-
-    'Keys to equip jetpack
-    'to detect other weapons
-
-
     ''' <summary>
     ''' Returns Nothing if a named model fails to spawn; with an empty model it converts an
     ''' off-screen living male ped in the player's room that is not already a pilot.
     ''' </summary>
-    Private Function createJepackPilot(sModel As String, Optional dist As Double = 50.0) As TJetPack
+    Private Function createJetpackPilot(sModel As String, Optional dist As Double = 50.0) As TJetPack
         Dim driver As Ped = Nothing
         'try to create the driver from the model, otherwise convert a random ped into the driver
         If sModel <> "" Then driver = World.CreatePed(sModel, SomeNativeCalls.getCreationPos(15.0))
@@ -165,8 +150,7 @@ Partial Public Class Jetpack
     ''' msCounter rises by 100 per run, not by real time, so it counts runs of this block.
     ''' </summary>
     Private Sub timer100msTick()
-        Dim elapsed As TimeSpan = Now.Subtract(timer100ms)
-        If elapsed.TotalMilliseconds > 100 Then
+        If Now.Subtract(timer100ms).TotalMilliseconds > 100 Then
             timer100ms = Now
 
 
@@ -191,21 +175,20 @@ Partial Public Class Jetpack
 
                 ' Checked once per second, so a ragdoll that stays slower than 1.0 is cleared
                 ' about 1.5 to 2.5 seconds after it stopped moving.
-                If checkPlayerRagoll Then
+                If checkPlayerRagdoll Then
                     If Player.Character.isRagdoll AndAlso playerWasAlive Then
 
                         If Player.Character.Velocity.Length < 1.0 Then
-                            Dim elapsed1 As TimeSpan = Now.Subtract(timerCheckPlayerRagollStopped)
-                            If elapsed1.TotalMilliseconds > 1500 Then
+                            If Now.Subtract(timerCheckPlayerRagdollStopped).TotalMilliseconds > 1500 Then
                                 Player.Character.isRagdoll = False
                             End If
                         Else
                             ' Any movement restarts the stillness timer.
-                            timerCheckPlayerRagollStopped = Now
+                            timerCheckPlayerRagdollStopped = Now
                         End If
                     Else
                         ' Once the player is out of ragdoll, or was not alive, checking stops.
-                        checkPlayerRagoll = False
+                        checkPlayerRagdoll = False
                     End If
 
 
@@ -260,11 +243,11 @@ Partial Public Class Jetpack
             Dim wl As Short = myNative.getWantedLevel
             ' Spawning needs the cooldown (timeCreateCopsAgain seconds) to have passed, the wanted
             ' level to reach starsToSendJetpackCops, and fewer than 3 tracked cops.
-            If (New TimeSpan(Now.Ticks - timeSinceLastCopInJetpackCreation.Ticks)).TotalSeconds > timeCreateCopsAgain AndAlso wl >= starsToSendJetpackCops AndAlso copsInJetPacksList.Count < 3 Then
+            If Now.Subtract(timeSinceLastCopInJetpackCreation).TotalSeconds > timeCreateCopsAgain AndAlso wl >= starsToSendJetpackCops AndAlso copsInJetPacksList.Count < 3 Then
                 ' Next(1, 3) excludes the upper bound, so each wave spawns 1 or 2 cops.
                 Dim n As Short = TRandom.Next(1, 3)
                 For i As Short = 1 To n
-                    Dim j As Jetpack.TJetPack = createEnemy("m_y_swat", 65.0)
+                    Dim j As TJetPack = createEnemy("m_y_swat", 65.0)
                     If Exists(j) AndAlso j.bReady Then
                         j.bDontAttackCops = True
                         If Exists(j.driver) Then

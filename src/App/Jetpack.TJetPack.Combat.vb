@@ -333,9 +333,7 @@ Partial Public Class Jetpack
         End Sub
 
         Private Sub subTick()
-            Dim n As Date = Now
-            Dim t As TimeSpan = n.Subtract(timerOneSec)
-            If t.TotalMilliseconds > 50 Then
+            If Now.Subtract(timerOneSec).TotalMilliseconds > 50 Then
                 timerOneSec = Now
                 timeCount += 50
                 ' timeCount grows by a fixed 50 per step whatever the real gap was, so oneSecTick
@@ -392,11 +390,9 @@ Partial Public Class Jetpack
                 Native.Function.Call("CLEAR_CHAR_LAST_DAMAGE_BONE", driver)
             End If
             If jp_damageCount >= max_jp_damageCount Then
-                Dim n As Date = Now
-                Dim t As TimeSpan = n.Subtract(timeSetupToExplode)
                 ' The explosion comes 10 seconds after the count reached its maximum. Resetting
                 ' the count to 0 ends the smoke and fire and prevents a second explosion.
-                If t.TotalMilliseconds > 10000 Then 'if jetpack is damaged, it explodes
+                If Now.Subtract(timeSetupToExplode).TotalMilliseconds > 10000 Then 'if jetpack is damaged, it explodes
                     World.AddExplosion(jBase.Position, ExplosionType.Rocket, 100.0F)
                     jp_damageCount = 0
                 Else

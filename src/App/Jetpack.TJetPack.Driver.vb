@@ -205,15 +205,14 @@ Partial Public Class Jetpack
                 Try
                     ' The cached weapon config and object are refreshed when either is missing or
                     ' the ped's gun model no longer matches the cached model.
-                    If pedGunCFg Is Nothing OrElse pedGunObj Is Nothing OrElse pedGunCFg.mModel.Hash <> pedGunObj.Model.Hash Then
+                    If pedGunCfg Is Nothing OrElse pedGunObj Is Nothing OrElse pedGunCfg.mModel.Hash <> pedGunObj.Model.Hash Then
                         If curWeapon <> GTA.Weapon.Unarmed Then
-                            pedGunCFg = myNative.getPedWeaponConfig(driver)
-                            If pedGunCFg IsNot Nothing Then
-                                Dim pedObject = GTA.World.GetAllObjects(pedGunCFg.mModel)
-                                pedGunObj = myNative.getPedWeaponObject(driver, pedObject)
+                            pedGunCfg = myNative.getPedWeaponConfig(driver)
+                            If pedGunCfg IsNot Nothing Then
+                                pedGunObj = myNative.getPedWeaponObject(driver, GTA.World.GetAllObjects(pedGunCfg.mModel))
                             End If
                         Else
-                            pedGunCFg = Nothing
+                            pedGunCfg = Nothing
                             pedGunObj = Nothing
                         End If
                     End If
@@ -221,7 +220,7 @@ Partial Public Class Jetpack
                 Catch ex As Exception
                     ' Any failure while looking up the gun clears both caches, so the default
                     ' interval and recoil below apply.
-                    pedGunCFg = Nothing
+                    pedGunCfg = Nothing
                     pedGunObj = Nothing
                 End Try
 
@@ -229,8 +228,8 @@ Partial Public Class Jetpack
                 Dim recoil As Double = 0.115
                 Dim wSlot As WeaponSlot = curWeapon.Slot
                 Dim shootInterval As Double = 333
-                If pedGunCFg IsNot Nothing Then
-                    shootInterval = pedGunCFg.timeShots * 1.05
+                If pedGunCfg IsNot Nothing Then
+                    shootInterval = pedGunCfg.timeShots * 1.05
                     ' shootInterval is 5% longer than the configured time between shots. Recoil is
                     ' the larger of interval*0.0002 and 0.115, halved. For timeShots 1000, the
                     ' interval is 1050 and recoil is max(0.21, 0.115)*0.5 = 0.105. For timeShots

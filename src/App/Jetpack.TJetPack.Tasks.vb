@@ -218,16 +218,16 @@ Partial Public Class Jetpack
                             turnEngineOn()
                         End If
 
-                        ' This local holds the previous tick's position before the field is
-                        ' overwritten. The comparison below is therefore movement over one tick.
-                        Dim lastPositionStuck As Vector3 = Me.lastPositionStuck
+                        ' The previous tick's position is kept before the field is overwritten.
+                        ' The comparison below is therefore movement over one tick.
+                        Dim previousPosition As Vector3 = lastPositionStuck
 
-                        Me.lastPositionStuck = getPosition()
+                        lastPositionStuck = getPosition()
 
                         ' Counts as stuck when it moves less than 1 unit per tick while still more
                         ' than 15 units from the goal. After 3 s stuck it is lifted 2 units, and
                         ' then again at most every 3 s. Water is excluded.
-                        If Not isInWater AndAlso (lastPositionStuck.DistanceTo(Me.lastPositionStuck) < 1.0F AndAlso jBase.Position.DistanceTo(goToPosition) > 15.0F) Then
+                        If Not isInWater AndAlso (previousPosition.DistanceTo(lastPositionStuck) < 1.0F AndAlso jBase.Position.DistanceTo(goToPosition) > 15.0F) Then
                             If Now.Subtract(timeStuck).TotalMilliseconds > 3000.0 Then
                                 timeStuck = Now
                                 ' In driver mode the driver is moved; otherwise jBase is moved.
@@ -380,14 +380,14 @@ Partial Public Class Jetpack
                             ' zPosToKeep jumps up to the current height at once but eases down
                             ' with Lerp. Any drop below it adds upward thrust, which resists
                             ' losing height.
-                            Dim groundZ As Double = getPosition().Z
-                            If groundZ > zPosToKeep Then
-                                zPosToKeep = groundZ
+                            Dim currentZ As Double = getPosition().Z
+                            If currentZ > zPosToKeep Then
+                                zPosToKeep = currentZ
                             Else
-                                zPosToKeep = SomeNativeCalls.Lerp(zPosToKeep, groundZ, 0.3, 0.0)
+                                zPosToKeep = SomeNativeCalls.Lerp(zPosToKeep, currentZ, 0.3, 0.0)
                             End If
 
-                            If zPosToKeep > groundZ Then
+                            If zPosToKeep > currentZ Then
                                 moveUp(0.0)
                                 accelerate(accelUpMulti, 0.01)
                             End If
@@ -484,7 +484,7 @@ Partial Public Class Jetpack
         Public Sub aimAt(pos As Vector3)
             Dim aimTime As Double = Now.Subtract(timeAiming).TotalMilliseconds
             If currentWeapon <> Weapon.Unarmed Then
-                currentWeapon.[Select]()
+                currentWeapon.Select()
             End If
             ' aimTime is the time since the previous aimAt call. The rocket launcher gets one
             ' round moved from reserve into an empty clip, which needs at least one reserve round.

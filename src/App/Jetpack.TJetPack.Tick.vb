@@ -52,8 +52,8 @@ Partial Public Class Jetpack
                     ' change, rather than restarting every tick.
                     If bTurnFireOn Then
                         bTurnFireOn = False
-                        Native.Function.Call("PLAY_OBJECT_ANIM", jBase, jpState_idle, Jetpack.asMain.Name, 1000.0, 1, 1)
-                        Native.Function.Call("SET_OBJECT_ANIM_SPEED", jBase, jpState_idle, Jetpack.asMain.Name, 1.0)
+                        Native.Function.Call("PLAY_OBJECT_ANIM", jBase, jpState_idle, asMain.Name, 1000.0, 1, 1)
+                        Native.Function.Call("SET_OBJECT_ANIM_SPEED", jBase, jpState_idle, asMain.Name, 1.0)
                     End If
 
                     'Character MUST die if it dies.
@@ -151,9 +151,7 @@ Partial Public Class Jetpack
 
                     End If
 
-                    Dim desiredHead As Double
                     Dim newDir As Vector3 = RotationToDirection(desiredDir)
-                    desiredHead = desiredDir.Z - getRotation.Z
                     newDir.X = Lerp(newDir.X, getDirection.X, 0.0001, 0)
                     newDir.Y = Lerp(newDir.Y, getDirection.Y, 0.0001, 0)
                     newDir.Z = Lerp(newDir.Z, getDirection.Z, 0, 0.005)
@@ -225,8 +223,8 @@ Partial Public Class Jetpack
 
                     If bTurnFireOn = False Then
                         bTurnFireOn = True
-                        Native.Function.Call("PLAY_OBJECT_ANIM", jBase, jpState_off, Jetpack.asMain.Name, 1000.0, 1, 1)
-                        Native.Function.Call("SET_OBJECT_ANIM_SPEED", jBase, jpState_off, Jetpack.asMain.Name, 1.0)
+                        Native.Function.Call("PLAY_OBJECT_ANIM", jBase, jpState_off, asMain.Name, 1000.0, 1, 1)
+                        Native.Function.Call("SET_OBJECT_ANIM_SPEED", jBase, jpState_off, asMain.Name, 1.0)
                     End If
 
                     ' An abandoned jetpack is checked only on every 200th tick, and only after one
@@ -343,10 +341,8 @@ Partial Public Class Jetpack
                                         End If
                                         bWaitCollisionEnds = False
                                     Else
-                                        If diff >= -2.5 Then
-                                            driver.Animation.Play(asMain, "small_col", 8.0F, AnimationFlags.Unknown01)
-                                            bWaitCollisionEnds = True
-                                        End If
+                                        driver.Animation.Play(asMain, "small_col", 8.0F, AnimationFlags.Unknown01)
+                                        bWaitCollisionEnds = True
                                     End If
                                     timeSinceLastCollision = Now
                                     ' Damage is twice the drop plus up to 4 more. For example, a
@@ -560,8 +556,7 @@ Partial Public Class Jetpack
         Private Sub changeRotation(ByVal rot As Vector3)
 
             Dim oldDir As Vector3
-            ' This desiredDir is a local variable that hides the field with the same name.
-            Dim desiredDir As Vector3 = RotationToDirection(rot)
+            Dim targetDir As Vector3 = RotationToDirection(rot)
 
             If aiming Then
                 dirChangeMulti = 2.5
@@ -573,16 +568,16 @@ Partial Public Class Jetpack
                 oldDir = jBase.Direction
                 ' headingChange moves halfway toward the current heading gap each call. For
                 ' example, a previous value of 10 and a gap of 40 give 25.
-                headingChange += ((Math.Abs(DirectionToHeading(oldDir) - DirectionToHeading(desiredDir))) - headingChange) * 0.5
+                headingChange += ((Math.Abs(DirectionToHeading(oldDir) - DirectionToHeading(targetDir))) - headingChange) * 0.5
                 ' The direction turns 10% of the way toward the target per call, or 25% while
                 ' aiming.
-                oldDir += ((desiredDir - oldDir) * 0.1F * dirChangeMulti)
+                oldDir += ((targetDir - oldDir) * 0.1F * dirChangeMulti)
                 rot = DirectionToRotation(oldDir, rot.Y)
                 jBase.Rotation = rot
             ElseIf driver IsNot Nothing AndAlso driver.Health >= 0 AndAlso driver.isGettingUp = False Then
                 oldDir = driver.Direction
-                headingChange += ((Math.Abs(DirectionToHeading(oldDir) - DirectionToHeading(desiredDir))) - headingChange) * 0.5
-                oldDir += ((desiredDir - oldDir) * 0.1F * dirChangeMulti)
+                headingChange += ((Math.Abs(DirectionToHeading(oldDir) - DirectionToHeading(targetDir))) - headingChange) * 0.5
+                oldDir += ((targetDir - oldDir) * 0.1F * dirChangeMulti)
                 rot = DirectionToRotation(oldDir, 0)
                 driver.Heading = DirectionToHeading(RotationToDirection(rot))
             End If

@@ -87,8 +87,8 @@ Partial Public Class Jetpack
     Private bAttackDown As Boolean
     Private restoreExplosionProof As Boolean
     Private timeRestoreExplosionProof As DateTime
-    Private checkPlayerRagoll As Boolean
-    Private timerCheckPlayerRagollStopped As DateTime
+    Private checkPlayerRagdoll As Boolean
+    Private timerCheckPlayerRagdollStopped As DateTime
     Private scriptPaused As Boolean
     Private scriptWasPaused As Boolean
     Private turnOnPlayerJp As Boolean
@@ -96,7 +96,7 @@ Partial Public Class Jetpack
     Private targetsList As List(Of Ped)
     Private closerTarget As Ped
     Private closerTargetHealth As Integer
-    Private timer1 As DateTime
+    Private timer500ms As DateTime
     Private Shared crosshairPos3D As Vector3
     Private crosshairPos As Vector2
     Private drawCrosshair As Boolean
@@ -301,8 +301,7 @@ Partial Public Class Jetpack
 
         ' If the nearest street position is more than 1250 units away from the trigger in 2D, the
         ' jetpack is granted and the mission is disabled.
-        Dim mposTemp As Vector3 = World.GetNextPositionOnStreet(missionTriggerPos)
-        If mposTemp.DistanceTo2D(missionTriggerPos) > 1250 Then
+        If World.GetNextPositionOnStreet(missionTriggerPos).DistanceTo2D(missionTriggerPos) > 1250 Then
             haveJetpack = True
             missionDisabled = True
         End If
@@ -526,7 +525,7 @@ Partial Public Class Jetpack
             msg("You need to make the kill frenzy first. Find the J...", 5000)
             Exit Sub
         End If
-        Dim createdJp As TJetPack = createJepackPilot("m_y_clubfit", 50)
+        Dim createdJp As TJetPack = createJetpackPilot("m_y_clubfit", 50)
         If Exists(createdJp) Then
             createdJp.pedToProtect = Player.Character
             ' Next(0, 101) returns 0 to 100. The split is AK47 0–19, Uzi 20–39, M4 40–59, and MP5
@@ -551,9 +550,9 @@ Partial Public Class Jetpack
         Dim createdJp As TJetPack
         ' An empty model name falls back to the default model.
         If sModel <> "" Then
-            createdJp = createJepackPilot(sModel, dist)
+            createdJp = createJetpackPilot(sModel, dist)
         Else
-            createdJp = createJepackPilot("m_m_gru2_hi_01", dist)
+            createdJp = createJetpackPilot("m_m_gru2_hi_01", dist)
         End If
 
         If Exists(createdJp) Then
@@ -582,7 +581,7 @@ Partial Public Class Jetpack
 
 
     Private Sub createKiller()
-        Dim createdJp As TJetPack = createJepackPilot("m_m_gru2_hi_01", 50)
+        Dim createdJp As TJetPack = createJetpackPilot("m_m_gru2_hi_01", 50)
         If Exists(createdJp) Then
             If Exists(createdJp.driverBlip) Then
                 createdJp.driverBlip.Color = BlipColor.Orange
@@ -710,8 +709,8 @@ Partial Public Class Jetpack
             playerJetPack.ejectDriver(bJustDetach)
             playerJetPack = Nothing
             myNative.forcedWantedLevel = 0
-            checkPlayerRagoll = True
-            timerCheckPlayerRagollStopped = Now
+            checkPlayerRagdoll = True
+            timerCheckPlayerRagdollStopped = Now
         End If
     End Sub
 

@@ -5,8 +5,8 @@ Imports GTA
 ''' </summary>
 Public Class XControls
 
-    Public Const BUTTON_BUMPER_LEFT As Int16 = 4
-    Public Const BUTTON_BUMPER_RIGHT As Int16 = 6
+    Public ReadOnly BUTTON_BUMPER_LEFT As Int16 = 4
+    Public ReadOnly BUTTON_BUMPER_RIGHT As Int16 = 6
 
     Public Function isButtonDown(button As Int16, pad As Integer) As Boolean
         Return Native.Function.Call(Of Boolean)("IS_BUTTON_PRESSED", pad, CInt(button))
