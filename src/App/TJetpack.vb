@@ -12,8 +12,8 @@ Imports GTA.Native
 Public Class TJetpack
     Dim sDictStealVeh2 As THelper.TAnimDict
     Dim sAnimStealVeh2 As String
-    Dim sDictSteamVehBike As THelper.TAnimDict
-    Dim sAnimSteamVehBike As String
+    Dim sDictStealVehBike As THelper.TAnimDict
+    Dim sAnimStealVehBike As String
 
     Public user As Ped
     Public jetpack As Prop
@@ -109,7 +109,7 @@ Public Class TJetpack
     Public tmpSprint As Boolean
     Public tmpCrouch As Boolean
     Private prevZPos As Double
-    Private preVXYPos As Vector3
+    Private prevXYPos As Vector3
     Private timerToggleEngineDown As DateTime
     Public timerLookBehind As DateTime
     Private lookingBehind As Boolean
@@ -294,28 +294,28 @@ Public Class TJetpack
         If fakeJetpackProps.Count = 0 Then
 
             Dim boneID As Integer = Native.Function.Call(Of Integer)(CType(5170871713518273099UL, Hash), user)
-            Dim getPack As Model = New Model("p_parachute_s")
-            getPack.Request()
-            clearObjects(getPack.Hash, user.Position, 1)
-            Dim obj0 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
+            Dim packModel As Model = New Model("p_parachute_s")
+            packModel.Request()
+            clearObjects(packModel.Hash, user.Position, 1)
+            Dim obj0 As Prop = World.CreateProp(packModel, getCreationPos(), False, False)
 
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj0, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj0, New Vector3(0.025, -0.12, 0.38), New Vector3(0.05, -0.165, 0.02), New Vector3(0, 0, 0), New Vector3(180, -90, 0)))
 
-            getPack = New Model("p_michael_scuba_tank_s")
-            getPack.Request()
-            clearObjects(getPack.Hash, user.Position, 1)
-            Dim obj1 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
+            packModel = New Model("p_michael_scuba_tank_s")
+            packModel.Request()
+            clearObjects(packModel.Hash, user.Position, 1)
+            Dim obj1 As Prop = World.CreateProp(packModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj1, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj1, New Vector3(0, 0, 0), New Vector3(-0.38, -0.325, 0), New Vector3(0, 0, 0), New Vector3(180, -90, 0)))
 
-            getPack = New Model("p_s_scuba_tank_s")
-            getPack.Request()
-            clearObjects(getPack.Hash, user.Position, 1)
-            Dim obj2 As Prop = World.CreateProp(getPack, getCreationPos(), False, False)
+            packModel = New Model("p_s_scuba_tank_s")
+            packModel.Request()
+            clearObjects(packModel.Hash, user.Position, 1)
+            Dim obj2 As Prop = World.CreateProp(packModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj2, boneID)
 
 
@@ -325,36 +325,36 @@ Public Class TJetpack
 
             jpbase = obj2
 
-            Dim getNtstick As Model = New Model("w_me_nightstick")
-            getNtstick.Request()
-            clearObjects(getNtstick.Hash, user.Position, 1)
-            Dim obj3 As Prop = World.CreateProp(getNtstick, getCreationPos(), False, False)
+            Dim nightstickModel As Model = New Model("w_me_nightstick")
+            nightstickModel.Request()
+            clearObjects(nightstickModel.Hash, user.Position, 1)
+            Dim obj3 As Prop = World.CreateProp(nightstickModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj3, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj3, New Vector3(-0.28, -0.2, -0.3), New Vector3(-0.3, 0.42, 0.28), New Vector3(-10, 0, -90), New Vector3(98, 0, 20)))
 
-            getNtstick = New Model("w_me_nightstick")
-            getNtstick.Request()
-            clearObjects(getNtstick.Hash, user.Position, 1)
-            Dim obj4 As Prop = World.CreateProp(getNtstick, getCreationPos(), False, False)
+            nightstickModel = New Model("w_me_nightstick")
+            nightstickModel.Request()
+            clearObjects(nightstickModel.Hash, user.Position, 1)
+            Dim obj4 As Prop = World.CreateProp(nightstickModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj4, boneID)
 
 
             fakeJetpackProps.Add(New TFakeJetpack(obj4, New Vector3(0.28, -0.2, -0.3), New Vector3(-0.3, 0.42, -0.34), New Vector3(10, 0, -90), New Vector3(75, 0, 20)))
 
-            Dim getHelice As Model = New Model("proair_hoc_puck")
-            getHelice.Request()
-            clearObjects(getHelice.Hash, user.Position, 1)
-            Dim obj5 As Prop = World.CreateProp(getHelice, getCreationPos(), False, False)
+            Dim puckModel As Model = New Model("proair_hoc_puck")
+            puckModel.Request()
+            clearObjects(puckModel.Hash, user.Position, 1)
+            Dim obj5 As Prop = World.CreateProp(puckModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj5, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj5, New Vector3(0, 0, 0), New Vector3(-0.125, -0.08, 0.205), New Vector3(0, 0, 0), New Vector3(15, 0, 0)))
 
-            getHelice = New Model("proair_hoc_puck")
-            getHelice.Request()
-            clearObjects(getHelice.Hash, user.Position, 1)
-            Dim obj6 As Prop = World.CreateProp(getHelice, getCreationPos(), False, False)
+            puckModel = New Model("proair_hoc_puck")
+            puckModel.Request()
+            clearObjects(puckModel.Hash, user.Position, 1)
+            Dim obj6 As Prop = World.CreateProp(puckModel, getCreationPos(), False, False)
             Native.Function.Call(CType(5949884333633149191UL, Hash), obj6, boneID)
 
             fakeJetpackProps.Add(New TFakeJetpack(obj6, New Vector3(0, 0, 0), New Vector3(-0.125, -0.08, -0.205), New Vector3(0, 0, 0), New Vector3(-15, 0, 0)))
@@ -490,11 +490,11 @@ Public Class TJetpack
 
         End If
 
-        Dim camDir As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, -0.5, -0.3)
+        Dim lightPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, -0.5, -0.3)
 
 
         ' The glow range shrinks as speed rises: at speed 20 it is 5, with a floor of 0.1.
-        Native.Function.Call(Hash.DRAW_LIGHT_WITH_RANGE, camDir.X, camDir.Y, camDir.Z, 255, 220, 70, 0.65, System.Math.Max(0.1, 25 - jetpackSpeed.Length))
+        Native.Function.Call(Hash.DRAW_LIGHT_WITH_RANGE, lightPos.X, lightPos.Y, lightPos.Z, 255, 220, 70, 0.65, System.Math.Max(0.1, 25 - jetpackSpeed.Length))
 
 
         If bEngineFail Then
@@ -703,10 +703,10 @@ Public Class TJetpack
 
     ''' <summary>
     ''' The forces act on the vehicle for bicycles, motorbikes and the two seashark models.
-    ''' bRefresNow rereads the current vehicle first.
+    ''' bRefreshNow rereads the current vehicle first.
     ''' </summary>
-    Public Function inBike(Optional ByVal bRefresNow As Boolean = False)
-        If bRefresNow Then playerVeh = user.CurrentVehicle
+    Public Function inBike(Optional ByVal bRefreshNow As Boolean = False)
+        If bRefreshNow Then playerVeh = user.CurrentVehicle
         Return Exists(playerVeh) AndAlso (playerVeh.Model.IsBicycle OrElse playerVeh.Model.IsBike OrElse playerVeh.Model.Hash = THelper.getHashKey("seashark") OrElse playerVeh.Model.Hash = THelper.getHashKey("seashark2"))
     End Function
 
@@ -795,11 +795,11 @@ Public Class TJetpack
         velChange = Vector3.Zero
 
         If Exists(objAux) AndAlso bJetPackOn Then
-            Me.preVXYPos = objAux.Position
+            Me.prevXYPos = objAux.Position
         Else
-            Me.preVXYPos = user.Position
+            Me.prevXYPos = user.Position
         End If
-        Me.preVXYPos.Z = 0
+        Me.prevXYPos.Z = 0
 
         If bPlayer Then
             ' The mouse baseline is refreshed so the first mouse delta does not jerk the roll.
@@ -813,8 +813,8 @@ Public Class TJetpack
     ''' </summary>
     Private Sub resetPosVariable()
         Me.prevZPos = objAux.Position.Z
-        Me.preVXYPos = objAux.Position
-        Me.preVXYPos.Z = 0
+        Me.prevXYPos = objAux.Position
+        Me.prevXYPos.Z = 0
     End Sub
 
     Sub AITick()
@@ -921,9 +921,9 @@ Public Class TJetpack
 
                 ' Bikes use their own animation, phase points, flags and speed, and a side offset.
                 If isInBike Then
-                    animDict = sDictSteamVehBike
-                    THelper.anim_requestDict(sDictSteamVehBike.dict)
-                    animFileName = sAnimSteamVehBike
+                    animDict = sDictStealVehBike
+                    THelper.anim_requestDict(sDictStealVehBike.dict)
+                    animFileName = sAnimStealVehBike
                     animPt = 0.15
                     animPt2 = 0.3
                     animFlag = 48
@@ -1065,7 +1065,7 @@ Public Class TJetpack
 
     End Sub
 
-    Public Sub detachjJetpack()
+    Public Sub detachJetpack()
         If bPlayer Then
             If Not inBike(True) Then
                 anim_requestDict(Me.animsetPutOff.dict)
@@ -1249,37 +1249,35 @@ Public Class TJetpack
                     Next
                 End If
 
-                Dim wasActive As Boolean = False
-                Dim bJetAct As Boolean = bJetPackOn
+                Dim propHidden As Boolean = False
+                Dim bEngineWasOn As Boolean = bJetPackOn
 
-                With Me
-                    For Each obj In fakeJetpackProps
-                        Try
-                            If Not obj.obj.IsVisible Then
-                                wasActive = True
-                                Exit For
-                            End If
-                        Catch
-                        End Try
-                    Next
-                    ' A hidden prop triggers a full rebuild. The first toggle unequips, and the
-                    ' second re-equips with the engine state saved before.
-                    If wasActive Then
-
-                        ' bFast skips the fade and the put-on animation, so the rebuild is
-                        ' instant.
-                        toggleJetpack(True)
-                        toggleJetpack(True, bJetAct)
-
-                    End If
-                    If bJetPackOn Then
-                        ' While the engine runs, each pass adds 10 armor whenever armor is below
-                        ' 100.
-                        If user.Armor < 100 Then
-                            user.Armor += 10
+                For Each obj In fakeJetpackProps
+                    Try
+                        If Not obj.obj.IsVisible Then
+                            propHidden = True
+                            Exit For
                         End If
+                    Catch
+                    End Try
+                Next
+                ' A hidden prop triggers a full rebuild. The first toggle unequips, and the
+                ' second re-equips with the engine state saved before.
+                If propHidden Then
+
+                    ' bFast skips the fade and the put-on animation, so the rebuild is
+                    ' instant.
+                    toggleJetpack(True)
+                    toggleJetpack(True, bEngineWasOn)
+
+                End If
+                If bJetPackOn Then
+                    ' While the engine runs, each pass adds 10 armor whenever armor is below
+                    ' 100.
+                    If user.Armor < 100 Then
+                        user.Armor += 10
                     End If
-                End With
+                End If
 
             End If
 
@@ -1394,11 +1392,8 @@ Public Class TJetpack
 
             End If
 
-            With Me
-                ' Forward stays latched for 500 ms after the last forward input, which smooths out
-                ' taps.
-                .tmpMoveFwd = Now().Subtract(Me.timerSinceLastFwdDown).TotalMilliseconds < 500
-            End With
+            ' Forward stays latched for 500 ms after the last forward input, which smooths out taps.
+            tmpMoveFwd = Now().Subtract(Me.timerSinceLastFwdDown).TotalMilliseconds < 500
 
             If tmpMoveBwd OrElse tmpMoveFwd OrElse tmpMoveLeft OrElse tmpMoveRight OrElse tmpCrouch OrElse tmpSprint Then
                 ' Ease ramps up by 0.01 per tick while any movement input is held. When idle it
@@ -1477,15 +1472,10 @@ Public Class TJetpack
             mouseRotHeading.Z += 5.0F
 
             Dim movementRot As Vector3 = RotationToDirection(mouseRotHeading + rotOffset)
-            Dim movement As Vector3 = movementRot
-            Dim objCurrentRot As Vector3 = RotationToDirection(objAux.Rotation)
-            Dim currVelHeading As Vector3 = objCurrentRot
-
-
-            Dim currVelHeading2 As Vector3 = currVelHeading
+            Dim currVelHeading As Vector3 = RotationToDirection(objAux.Rotation)
 
             If bIsInBike Then
-                currVelHeading2 = RotationToDirection(playerVeh.Rotation)
+                currVelHeading = RotationToDirection(playerVeh.Rotation)
             End If
 
             lookingBehind = bPlayer AndAlso Now.Subtract(timerLookBehind).TotalMilliseconds < 500
@@ -1612,9 +1602,9 @@ Public Class TJetpack
                 End If
 
                 If Me.tmpMoveLeft Then
-                    Dim camDir As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, objAux, -1.0, 0, 0)
+                    Dim sidePos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, objAux, -1.0, 0, 0)
                     If Not bEngineFail Then
-                        objAux.ApplyForce(((Vector3.Normalize(camDir - objAux.Position) * 5) + (Vector3.WorldUp * 1)) * forceCoef)
+                        objAux.ApplyForce(((Vector3.Normalize(sidePos - objAux.Position) * 5) + (Vector3.WorldUp * 1)) * forceCoef)
                     End If
 
                     ' Strafing pushes toward a point 1 unit to the side with 1 of lift, and rolls
@@ -1624,15 +1614,15 @@ Public Class TJetpack
 
                 ElseIf Me.tmpMoveRight Then
 
-                    Dim camDir As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, objAux, 1.0, 0, 0)
+                    Dim sidePos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, objAux, 1.0, 0, 0)
                     If Not bEngineFail Then
-                        objAux.ApplyForce(((Vector3.Normalize(camDir - objAux.Position) * 5) + (Vector3.WorldUp * 1)) * forceCoef)
+                        objAux.ApplyForce(((Vector3.Normalize(sidePos - objAux.Position) * 5) + (Vector3.WorldUp * 1)) * forceCoef)
                     End If
                     Me.rotOffset.Y += 1
                     Me.resetPosVariable()
                 End If
 
-                Dim xyForce As Vector3 = Vector3.Normalize(preVXYPos - objAux.Position)
+                Dim xyForce As Vector3 = Vector3.Normalize(prevXYPos - objAux.Position)
                 xyForce.Z = 0
                 If xyForce.Length > 0 Then
                     If Not bEngineFail Then
@@ -1649,8 +1639,8 @@ Public Class TJetpack
 
             ' The pitch offset limit is 20 times forwardCoef, capped at 45. For example,
             ' forwardCoef 1 allows 20 degrees.
-            Dim maxAngle As Double = 20 * Me.forwardCoef
-            maxAngle = System.Math.Min(45, maxAngle)
+            Dim maxPitch As Double = 20 * Me.forwardCoef
+            maxPitch = System.Math.Min(45, maxPitch)
 
             If Not lookingBehind AndAlso bPlayer Then
                 Dim currMousePos As Vector2 = getMousePos()
@@ -1662,16 +1652,16 @@ Public Class TJetpack
 
             ' The roll limit shrinks with speed: at speed 10 it is 10 degrees, and at speed 30 or
             ' more it is 0, so fast flight never rolls.
-            Dim maxAngle2 As Double = System.Math.Max(0, 15 - (jetpackSpeed.Length * 0.5))
+            Dim maxRoll As Double = System.Math.Max(0, 15 - (jetpackSpeed.Length * 0.5))
 
-            Me.rotOffset.X = System.Math.Max(maxAngle * -1, System.Math.Min(CDbl(Me.rotOffset.X), maxAngle))
-            Me.rotOffset.Y = System.Math.Max(maxAngle2 * -1, System.Math.Min(CDbl(Me.rotOffset.Y), maxAngle2))
+            Me.rotOffset.X = System.Math.Max(maxPitch * -1, System.Math.Min(CDbl(Me.rotOffset.X), maxPitch))
+            Me.rotOffset.Y = System.Math.Max(maxRoll * -1, System.Math.Min(CDbl(Me.rotOffset.Y), maxRoll))
 
             Me.rotOffset *= 0.97
 
 
             If Not lookingBehind Then
-                currVelHeading2 = Vector3.Lerp(currVelHeading2, movement, 0.1)
+                currVelHeading = Vector3.Lerp(currVelHeading, movementRot, 0.1)
             Else
                 ' While looking behind, this tick's thrust changes are discarded and the heading
                 ' is kept.
@@ -1680,7 +1670,7 @@ Public Class TJetpack
 
             ' AI rotation is set in AITick, so only the player's body is turned here.
             If Not bIsInBike AndAlso bPlayer Then
-                Me.objAux.Rotation = directionToRotation(currVelHeading2, Me.rotOffset.Y)
+                Me.objAux.Rotation = directionToRotation(currVelHeading, Me.rotOffset.Y)
             End If
         End If
 
