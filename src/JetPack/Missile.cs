@@ -18,7 +18,7 @@ namespace JetPack
         /// <summary>
         /// Set on the first contact so one missile never counts as more than one hit.
         /// </summary>
-        bool missileCoplito = false;
+        bool missileColpito = false;
 
         Sprite Barry;
         int TempoRicerca = 0;
@@ -36,7 +36,7 @@ namespace JetPack
             Image = Properties.Resources.Missile_Target2;
             this.SendToBack();
 
-            //Ricersa
+            //Ricerca
             tRicerca.Interval = 20;
             tRicerca.Enabled = true;
             tRicerca.Tick += TRicerca_Tick;
@@ -105,7 +105,7 @@ namespace JetPack
 
             // Horizontal hit when the missile's left edge reaches Barry's right edge minus 20 px
             // and is still on screen.
-            if (!missileCoplito && ((Left <= Barry.Left + Barry.Width - 20 && Left >= 0) && (Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
+            if (!missileColpito && ((Left <= Barry.Left + Barry.Width - 20 && Left >= 0) && (Barry.Top + Barry.Height >= Top && Barry.Top <= Top + Height))) //Collisione con Barry
             {
                 if(frmGame.scudo == false)
                 {
@@ -121,10 +121,9 @@ namespace JetPack
                     Barry.Immagini[0].Clear(); Barry.Immagini[0].Add(Properties.Resources.barry1); Barry.Immagini[0].Add(Properties.Resources.barry2);
                     Barry.Immagini[1].Clear(); Barry.Immagini[1].Add(Properties.Resources.rising);
                     Barry.Immagini[2].Clear(); Barry.Immagini[2].Add(Properties.Resources.falling);
-                    frmGame.pcbMain.Controls.Remove(this);
                     frmGame.scudo = false;
                 }
-                missileCoplito = true;
+                missileColpito = true;
             }
 
         }
@@ -139,7 +138,7 @@ namespace JetPack
                 tFace.Enabled = false;
                 // The shared static flag also makes every Zapper stop its animation and show its
                 // empty image.
-                Zapper.CollsioneAvvenuta = true;
+                Zapper.CollisioneAvvenuta = true;
                 frmGame.pcbMain.Controls.Remove(this);
 
                 frmGame.SpazioPremuto = false;
@@ -164,8 +163,7 @@ namespace JetPack
 
                 Visible = false;
                 frmGame.veicolo = -1; //Senza veicolo
-                                      //Ripristinazione Barry senza veicolo
-                frmGame.veicolo = -1; //senza veicolo
+                //Ripristinazione Barry senza veicolo
                 frmGame.SpazioPremuto = false;
                 frmGame.puoPremereSpazio = true;
                 frmGame.tmrGravita.Enabled = false;
@@ -175,7 +173,6 @@ namespace JetPack
                 Barry.Image = null;
                 Barry.Immagini[0].Clear(); Barry.Immagini[0].Add(Properties.Resources.barry1); Barry.Immagini[0].Add(Properties.Resources.barry2);
                 Barry.Immagini[1].Clear(); Barry.Immagini[1].Add(Properties.Resources.rising);
-                Barry.Anima(100);
                 Barry.Immagini[2].Clear(); Barry.Immagini[2].Add(Properties.Resources.falling);
                 Barry.Anima(100);
                 Barry.Height = 40;

@@ -49,7 +49,6 @@ namespace JetPack
                 {
                     tMov.Enabled = false;
                     BoxUscita = true;
-                    tMov.Enabled = false;
                     frmGame.pcbMain.Controls.Remove(this);
                 }
 

@@ -16,7 +16,7 @@ namespace JetPack
         static public List<Zapper> zappers = new List<Zapper>();
 
         //Rendo staticamente veri i parametri sottostanti in tutte le classi così da facilitare certi aspetti
-        static public bool CollsioneAvvenuta = false; 
+        static public bool CollisioneAvvenuta = false; 
 
         public bool ZapperColpito = false;
 
@@ -55,13 +55,13 @@ namespace JetPack
                 Dispose();
             }
 
-            if (CollsioneAvvenuta == true)
+            if (CollisioneAvvenuta == true)
             {
                 tFace.Enabled = false;
                 Image = Properties.Resources.zapperEmpty;
             }
 
-            if (CollsioneAvvenuta == false && ZapperColpito == false)
+            if (CollisioneAvvenuta == false && ZapperColpito == false)
             {
 
                 // Horizontal overlap is tested both ways: the zapper's left edge inside Barry's
@@ -100,7 +100,7 @@ namespace JetPack
             if (frmGame.veicolo == -1) //Se Barry è a piedi
             {
                 tFace.Enabled = false; //Disabilito l'animazione dello zapper
-                CollsioneAvvenuta = true;
+                CollisioneAvvenuta = true;
                 Image = Properties.Resources.zapperEmpty;
                 frmGame.SpazioPremuto = false;
                 Barry.Stato = 0; //Aggiorno Barry alle immagini che non comprendono il veicolo;
@@ -124,7 +124,6 @@ namespace JetPack
                 Visible = false;
                 frmGame.veicolo = -1; //Senza veicolo
                 //Ripristinazione Barry senza veicolo
-                frmGame.veicolo = -1; //senza veicolo
                 frmGame.SpazioPremuto = false;
                 frmGame.puoPremereSpazio = true;
                 frmGame.tmrGravita.Enabled = false;
@@ -134,7 +133,6 @@ namespace JetPack
                 Barry.Image = null;
                 Barry.Immagini[0].Clear(); Barry.Immagini[0].Add(Properties.Resources.barry1); Barry.Immagini[0].Add(Properties.Resources.barry2);
                 Barry.Immagini[1].Clear(); Barry.Immagini[1].Add(Properties.Resources.rising);
-                Barry.Anima(100);
                 Barry.Immagini[2].Clear(); Barry.Immagini[2].Add(Properties.Resources.falling);
                 Barry.Anima(100);
                 Barry.Height = 40;

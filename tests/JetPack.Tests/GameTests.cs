@@ -15,7 +15,7 @@ public class GameTests : IDisposable
 
     public GameTests()
     {
-        Zapper.CollsioneAvvenuta = false; // static: a previous test may have killed its own Barry
+        Zapper.CollisioneAvvenuta = false; // static: a previous test may have killed its own Barry
         f = new Form1();
         f.tmrScore.Enabled = false; // no random obstacles while a test runs
         barry = (Sprite)f.Controls.Find("Barry", true).Single();
@@ -24,7 +24,7 @@ public class GameTests : IDisposable
     public void Dispose()
     {
         // obstacles keep their own timers after the form is gone: none may reach this Barry later and
-        // set the shared Zapper.CollsioneAvvenuta during another test
+        // set the shared Zapper.CollisioneAvvenuta during another test
         barry.Left = -1000;
         f.Dispose();
     }
