@@ -77,11 +77,11 @@ namespace Jetpack
             _material = new Material(_canopyBaseMaterial) { mainTexture = _texture };
 
             // The shoulders are where the suspension lines take their weight.
-            var ant = player.GetComponentInChildren<Animator>();
-            if (ant != null && ant.isHuman)
+            var animator = player.GetComponentInChildren<Animator>();
+            if (animator != null && animator.isHuman)
             {
-                _leftShoulder = ant.GetBoneTransform(HumanBodyBones.LeftShoulder);
-                _rightShoulder = ant.GetBoneTransform(HumanBodyBones.RightShoulder);
+                _leftShoulder = animator.GetBoneTransform(HumanBodyBones.LeftShoulder);
+                _rightShoulder = animator.GetBoneTransform(HumanBodyBones.RightShoulder);
             }
 
             // The canopy, as a child object so it can be shown and hidden on its own.
@@ -112,8 +112,7 @@ namespace Jetpack
                 lr.useWorldSpace = true;
                 lr.positionCount = 2;
                 lr.startWidth = lr.endWidth = 0.018f;
-                // The green channel reuses the Camber value of 0.15.
-                lr.startColor = lr.endColor = new Color(0.2f, Camber, 0.1f);
+                lr.startColor = lr.endColor = new Color(0.2f, 0.15f, 0.1f);
                 lr.shadowCastingMode = ShadowCastingMode.Off;
                 _lines[i] = lr;
             }
@@ -162,8 +161,8 @@ namespace Jetpack
             transform.localScale = new Vector3(Mathf.Lerp(0.1f, 1f, e), Mathf.Lerp(0.3f, 1f, e), Mathf.Lerp(0.5f, 1f, e));
 
             // Suspension lines.
-            var fwd = _player.transform.position + Vector3.up * 1.45f - _player.transform.right * 0.22f;
-            var rear = _player.transform.position + Vector3.up * 1.45f + _player.transform.right * 0.22f;
+            var leftPoint = _player.transform.position + Vector3.up * 1.45f - _player.transform.right * 0.22f;
+            var rightPoint = _player.transform.position + Vector3.up * 1.45f + _player.transform.right * 0.22f;
             for (int i = 0; i < _lines.Length; i++)
             {
                 // Anchors 0 and 1 sit at negative x and go to the left shoulder; anchors 2 and 3
@@ -172,7 +171,7 @@ namespace Jetpack
                 var shoulder = left ? _leftShoulder : _rightShoulder;
                 // Without a humanoid rig the lines end at fixed points 1.45 m up and 0.22 m to
                 // either side of the player.
-                var end = shoulder != null ? shoulder.position : (left ? fwd : rear);
+                var end = shoulder != null ? shoulder.position : (left ? leftPoint : rightPoint);
                 _lines[i].SetPosition(0, _canopy.TransformPoint(_lineAnchors[i]));
                 _lines[i].SetPosition(1, end);
             }
@@ -245,7 +244,7 @@ namespace Jetpack
             const int nx = 24, nz = 6;                      // grid cells
             const int verts = (nx + 1) * (nz + 1);
 
-            var br = new Vector3[verts * 2];
+            var points = new Vector3[verts * 2];
             var uv = new Vector2[verts * 2];
             for (int j = 0; j <= nz; j++)
             {
@@ -264,7 +263,7 @@ namespace Jetpack
                     // Every vertex is stored twice, the second copy offset by verts, so each
                     // surface gets its own normals from RecalculateNormals instead of averaged,
                     // cancelling ones.
-                    br[k] = br[k + verts] = p;
+                    points[k] = points[k + verts] = p;
                     uv[k] = uv[k + verts] = new Vector2(u, w);
                 }
             }
@@ -294,7 +293,7 @@ namespace Jetpack
             var m = new Mesh
             {
                 name = "JetpackGliderCanopy",
-                vertices = br,
+                vertices = points,
                 uv = uv,
                 triangles = tris,
             };
