@@ -24,8 +24,7 @@ namespace JGeometry
     
             // Math.Abs makes a negative tolerance act like its positive value. With the default
             // 0.0, only points at distance zero, exactly inside or on the geometry, count.
-            var isInside = geometry.DistanceTo(point) <= Math.Abs(tolerance);
-            return isInside;
+            return geometry.DistanceTo(point) <= Math.Abs(tolerance);
         }
 
     }
